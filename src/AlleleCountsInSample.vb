@@ -36,7 +36,7 @@ Public Class AlleleCountsInSample
 		' VB bounds are inclusive, so this array is (NLoci + 1) by (mMaxNAlleles + 1).
 		ReDim AlleleCounts(NLoci, mMaxNAlleles)
 		For l = 0 To NLoci - 1
-			x = BrokenStickNumbers(mNAlleles(l) - 1)
+			x = BrokenStickNumbers(mNAlleles(l))
 			For i = 0 To mSampleSizes(l) - 1
 				a = RandomNumberDistribution(x)
 				AlleleCounts(l, a) += 1
@@ -68,7 +68,18 @@ Public Class AlleleCountsInSample
 	End Property
 
 	Public Sub CalculateSampleSizes()
-		Err.Raise(9999)
+		Dim l As Integer, i As Integer
+
+		If AlleleCounts Is Nothing Then Err.Raise(9999)
+
+		' Each locus's sample size is the total of its allele counts.
+		ReDim mSampleSizes(NLoci - 1)
+		For l = 0 To NLoci - 1
+			For i = 0 To AlleleCounts.GetUpperBound(1)
+				mSampleSizes(l) += AlleleCounts(l, i)
+			Next i
+		Next l
+		mblnCalculatedSampleSizes = True
 	End Sub
 
 	Public Property AlleleFrequencies() As Double(,)
@@ -130,10 +141,10 @@ Public Class AlleleCountsInSample
 		ReDim mAlleleFrequencies(NLoci - 1, MaxNAlleles - 1)
 		For l = 0 To NLoci - 1
 			SumPa = 0.0#
-			For a = 0 To mNAlleles(l) - 1
+			For a = 0 To NAlleles(l) - 1
 				' The / operator does floating-point division. For example, counts {3, 1} with a
 				' sample size of 4 give 0.75 and 0.25.
-				pa = AlleleCounts(l, a) / mSampleSizes(l)
+				pa = AlleleCounts(l, a) / SampleSizes(l)
 				mAlleleFrequencies(l, a) = pa
 				SumPa += pa
 			Next a
@@ -149,7 +160,7 @@ Public Class AlleleCountsInSample
 			' Zero means the value has not been computed yet.
 			If mMaxNAlleles = 0 Then
 				For i = 0 To NLoci - 1
-					If mNAlleles(i) > mMaxNAlleles Then mMaxNAlleles = mNAlleles(i)
+					If NAlleles(i) > mMaxNAlleles Then mMaxNAlleles = NAlleles(i)
 				Next i
 			End If
 			Return mMaxNAlleles

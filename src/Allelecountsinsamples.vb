@@ -238,6 +238,7 @@ Public Class AlleleCountsInSamples
 
         'set flags
         mblnCalculatedAlleleCountsGlobal = False
+        mblnCalculatedAlleleFrequencies = False
 
         ' Each call adds one gene copy, so sample sizes count genes, not individuals.
         mSampleSizes(pop, locus) += 1
@@ -259,7 +260,7 @@ Public Class AlleleCountsInSamples
                 Exit For
             End If
         Next i
-        ' Only the ID table is widened here. Counts and sample sizes are left unchanged.
+        ' The ID table and the counts are widened here. Counts and sample sizes are left unchanged.
         If blnFound = False Then
             'add new allele
             NAlleles(locus) += 1
@@ -267,6 +268,7 @@ Public Class AlleleCountsInSamples
                 MaxNAlleles = NAlleles(locus)
                 'add new column
                 ReDim Preserve AlleleIDs(NLoci - 1, MaxNAlleles - 1)
+                ReDim Preserve AlleleCounts(NPops - 1, NLoci - 1, MaxNAlleles - 1)
             End If
             AlleleIDs(locus, NAlleles(locus) - 1) = CInt(strID)
         End If
@@ -765,6 +767,13 @@ Public Class AlleleCountsInSamples
                     intPos += 1
                 End If
             Next j
+            ' The freed slots are emptied, so no old count or ID stays behind.
+            For j = intPos To NAlleles(i) - 1
+                For k = 0 To NPops - 1
+                    AlleleCounts(k, i, j) = 0
+                Next k
+                AlleleIDs(i, j) = 0
+            Next j
             NAlleles(i) = intPos
         Next i
         Dim intMaxNAlleles As Integer = 0
@@ -779,6 +788,8 @@ Public Class AlleleCountsInSamples
             ReDim Preserve AlleleCounts(NPops - 1, NLoci - 1, intMaxNAlleles - 1)
             ReDim Preserve AlleleIDs(NLoci - 1, intMaxNAlleles - 1)
         End If
+        mblnCalculatedAlleleFrequencies = False
+        mblnCalculatedAlleleCountsGlobal = False
 
 
     End Sub
@@ -942,7 +953,7 @@ Public Class AlleleCountsInSamples
 
         Dim intMax As Integer = strLine.Length - 1
 
-        For i = 0 To intMax - 1 'lose whitespace from all lines
+        For i = 0 To intMax 'lose whitespace from all lines
             strLine(i) = Trim(strLine(i))
         Next i
 
@@ -955,7 +966,7 @@ Public Class AlleleCountsInSamples
 
 
         'compute number of populations (intCount)
-        For i = 0 To intMax - 1
+        For i = 0 To intMax
             If Left(strLine(i), 1) = "#" Then
                 intCount += 1
             End If
@@ -969,7 +980,7 @@ Public Class AlleleCountsInSamples
         End If
 
         'Reloop to put names in class
-        For i = 0 To intMax - 1
+        For i = 0 To intMax
             If Left(strLine(i), 1) = "#" Then
                 strTemp = strLine(i)
                 Strings.Strings_GetNextString(strTemp, strTemp2, "SPACE", "TAB", "", "", "", "")
@@ -980,7 +991,7 @@ Public Class AlleleCountsInSamples
         Next i
 
         'find out how many loci are in the file
-        For i = 1 To intMax - 1
+        For i = 1 To intMax
             strTemp = strLine(i)
             If Not Left(strTemp, 1) = "#" Then
                 intNLocusNames += 1
@@ -1273,9 +1284,8 @@ errorhandler:
                             If njx > 0 Then dbl3DData(k, i, j) = 0
                             If njx = 0 Then dbl3DData(k, i, j) = 1
                         End If
-                    End If
-                    'is it present at all?
-                    If nj - njx < NGenes Then
+                        'is it present at all?
+                    ElseIf nj - njx < NGenes Then
                         dbl3DData(k, i, j) = 0
                     Else ' if it is in the sample, how many would we expect to see????
                         ' dbl3DData holds the chance that the allele is absent from the draw.

@@ -221,7 +221,7 @@ Public Class CGENEPOPGenotypes
                 mLocusIDs = strAllLines(1).Split(","c)
                 mNLoci = mLocusIDs.Length
                 For Locus = 0 To mNLoci - 1
-                    mLocusIDs(Locus) = mLocusIDs(Locus).Trim(vbTab & " ")
+                    mLocusIDs(Locus) = mLocusIDs(Locus).Trim((vbTab & " ").ToCharArray())
                 Next Locus
             End If
 
@@ -288,14 +288,14 @@ Public Class CGENEPOPGenotypes
                 ' "Pop-2" and so on (1-based) when that ID is empty.
                 If Len(CurrentLine) > 3 Then
                     strCurrentLine = Right(CurrentLine, Len(CurrentLine) - 3)
-                    strCurrentLine = strCurrentLine.Trim(" " & vbTab & vbLf & vbCrLf & vbCr & ":")
+                    strCurrentLine = strCurrentLine.Trim((" " & vbTab & vbLf & vbCrLf & vbCr & ":").ToCharArray())
                 Else
                     CurrentLine = strAllLines(PopStartLine + 1)
                     If Left(CurrentLine, 1) = "," Then
                         strCurrentLine = "Pop-" & Pop + 1
                     Else
                         Strings_GetNextString(CurrentLine, strCurrentLine, "COMMA", "", "", "", "", "")
-                        strCurrentLine = strCurrentLine.Trim(" ," & vbTab & vbCrLf & vbCr)
+                        strCurrentLine = strCurrentLine.Trim((" ," & vbTab & vbCrLf & vbCr).ToCharArray())
                     End If
                 End If
 
@@ -332,7 +332,7 @@ Public Class CGENEPOPGenotypes
                     ' Unnamed individuals are numbered from 0 within each population, e.g.
                     ' "Ind-0". The comma is trimmed so the next token read is the first genotype.
                     strIndID = "Ind-" & Ind
-                    strCurrentLine = strCurrentLine.Trim(" " & vbTab & ",")
+                    strCurrentLine = strCurrentLine.Trim((" " & vbTab & ",").ToCharArray())
                 Else
                     Strings_GetNextString(strCurrentLine, strIndID, "COMMA", "", "", "", "", "")
                 End If

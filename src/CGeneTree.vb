@@ -179,9 +179,9 @@ NextJ:
             Next
         Next
 
-        ' The last two clusters are joined with the whole remaining distance placed on each
-        ' branch.
-        Dim LastU As Double = dij3(0, 1)
+        ' The last two clusters are joined with the remaining distance split between the two
+        ' branches.
+        Dim LastU As Double = dij3(0, 1) / 2
 
         Dim NewTree As String
         If speciesnames(0) < speciesnames(1) Then
@@ -294,8 +294,9 @@ NextJ:
 
         ReDim dij(NTips - 1, NTips - 1)
 
+        ' The diagonal stays 0.
         For i = 0 To NTips - 1
-            For j = 0 To NTips - 1
+            For j = i + 1 To NTips - 1
                 MRCA = MostRecentCommonAncestor(i, j)
                 CurrentAge = Times(MRCA)
                 dij(i, j) = 2 * CurrentAge
@@ -363,7 +364,7 @@ NextJ:
         Dim blockstart, blockend As Integer
         Dim NStrata As Integer = SampleSizes.Length
         blockstart = 0
-        blockend = SampleSizes(0)
+        blockend = SampleSizes(0) - 1
         For i = 0 To NStrata - 1
             If i > 0 Then
                 blockstart += SampleSizes(i)
@@ -428,11 +429,11 @@ NextJ:
         Dim NMutationsOnBranch As Integer
         Dim GeneticID As Integer
 
-        GeneticIDs(NNodes) = 1000   'make sure
+        GeneticIDs(NNodes - 1) = 1000   'make sure
 
         'hi to low nodes (going up the tree) so
         'GeneticIDs of parents have been computed prior
-        For Node0 = NNodes - 1 To 1 Step -1
+        For Node0 = NNodes - 2 To 0 Step -1
             Ancestor0 = CInt(Ancestors(Node0))
             Time0 = Times(Ancestor0)
             Time1 = Times(Node0)
@@ -465,7 +466,7 @@ NextJ:
         Dim Time0, Time1 As Double
         Dim deltaTime As Double
         Dim GeneticID As Integer
-        Dim alleles As Integer = 1
+        Dim alleles As Integer = 0
 
         GeneticIDs(NNodes - 1) = 0 '**arbitrarily define root as 0 so consistency with MigSym
 
@@ -485,8 +486,8 @@ NextJ:
             Else
                 'mutate
                 alleles += 1
-                ' Each mutation gets a fresh ID that is never reused. The first one is 2, while
-                ' the root is 0.
+                ' Each mutation gets a fresh ID that is never reused. The first one is 1, while
+                ' the root is 0, so IDs stay below NNodes.
                 GeneticID = alleles
             End If
             GeneticIDs(Node0) = GeneticID
@@ -716,12 +717,12 @@ AccountedFor:
     Public Function RenumberTreeTips() As Integer
         Dim i As Integer, j As Integer
         Dim NAlleles As Integer
-        Dim NAllelesAlreadyCounted(NNodes - 1) As Integer
-        Dim TipAlreadyCounted(NNodes - 1) As Boolean
+        Dim NAllelesAlreadyCounted(ArrayProcedures.MaxArray(GeneticIDs)) As Integer
+        Dim TipAlreadyCounted(ArrayProcedures.MaxArray(GeneticIDs)) As Boolean
 
         ' Genetic IDs are relabelled 0, 1, 2, ... in order of first appearance by node index. For
-        ' example, 5, 2, 5, 7 becomes 0, 1, 0, 2. Incoming IDs must lie in 0..NNodes - 1 to index
-        ' these arrays.
+        ' example, 5, 2, 5, 7 becomes 0, 1, 0, 2. The arrays are sized by the largest incoming ID,
+        ' which must not be negative.
         For i = 0 To NNodes - 1
             j = CInt(GeneticIDs(i))
             If Not TipAlreadyCounted(j) Then
@@ -734,7 +735,7 @@ AccountedFor:
 
         'find max genetic id
         NAlleles = 0
-        For i = 0 To Me.NTips()
+        For i = 0 To Me.NTips() - 1
             If GeneticIDs(i) > NAlleles Then NAlleles = CInt(GeneticIDs(i))
         Next i
 
@@ -784,7 +785,6 @@ AccountedFor:
         ReDim Times(mmNNodes - 1)
         ReDim Ancestors(mmNNodes - 1)
         ReDim GeneticIDs(mmNNodes - 1)
-        ArrayProcedures.FillArray(Times, -1)
         ArrayProcedures.FillArray(Ancestors, -1)
         ArrayProcedures.FillArray(GeneticIDs, -1)
 
@@ -904,6 +904,7 @@ AccountedFor:
 ExitObj:
 
         Loop While NodeNumber <> mmNNodes - 1
+        Return True
 
     End Function
 
@@ -1031,7 +1032,7 @@ NewTimePeriod:
 
 NextOne:
         Loop Until NodeNumber = NNodes - 1
-
+        Return True
 
     End Function
 

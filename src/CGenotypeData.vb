@@ -94,7 +94,7 @@ Public MustInherit Class CGenotypeData
     End Property
 
     ''' <summary>
-    ''' Built once from mLocusIDs, with every name right-padded to the longest one; for example
+    ''' Built once from LocusIDs, with every name right-padded to the longest one; for example
     ''' "Locus9" and "Locus10" both become 7 characters.
     ''' </summary>
     ReadOnly Property LocusIDsPadded() As String()
@@ -104,10 +104,10 @@ Public MustInherit Class CGenotypeData
                 Dim lMaxLen As Integer
                 Dim i As Integer
                 For i = 0 To mNLoci - 1
-                    If Len(mLocusIDs(i)) > lMaxLen Then lMaxLen = Len(mLocusIDs(i))
+                    If Len(LocusIDs(i)) > lMaxLen Then lMaxLen = Len(LocusIDs(i))
                 Next
                 For i = 0 To mNLoci - 1
-                    mLocusIDsPadded(i) = mLocusIDs(i).PadRight(lMaxLen)
+                    mLocusIDsPadded(i) = LocusIDs(i).PadRight(lMaxLen)
                 Next
             End If
             Return mLocusIDsPadded

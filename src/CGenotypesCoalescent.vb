@@ -173,9 +173,10 @@ Public Class CGenotypesCoalescent
         For l = 0 To mNLoci - 1
             lGeneTree = New CGeneTree
             lGeneTree.NewCoalescentTree_Migration(MigHist)
-            ' Model names must match exactly. Any other value applies neither mutation step.
+            ' Model names must match exactly. Any other value applies no mutation step.
             If MigHist.MutationModel = "K_IAM" Then lGeneTree.MutateK_IAM(MigHist.u)
             If MigHist.MutationModel = "IAM" Then lGeneTree.MutateIAM(MigHist.u)
+            If MigHist.MutationModel = "SSM" Then lGeneTree.MutateSSM(MigHist.u)
             mNAlleles(l) = lGeneTree.RenumberTreeTips()
             If mNAlleles(l) > mMaxNAlleles Then mMaxNAlleles = mNAlleles(l)
             ' Tree tips are read in sample order, two per individual: population 0 first, then
@@ -250,6 +251,7 @@ Public Class CGenotypesCoalescent
             lGeneTree.NewCoalescentTree_Isolation(IsoHist)
             If IsoHist.MutationModel = "K_IAM" Then lGeneTree.MutateK_IAM(IsoHist.u)
             If IsoHist.MutationModel = "IAM" Then lGeneTree.MutateIAM(IsoHist.u)
+            If IsoHist.MutationModel = "SSM" Then lGeneTree.MutateSSM(IsoHist.u)
             mNAlleles(l) = lGeneTree.RenumberTreeTips()
             If mNAlleles(l) > mMaxNAlleles Then mMaxNAlleles = mNAlleles(l)
             last_gi = 0

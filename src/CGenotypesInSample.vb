@@ -700,7 +700,7 @@ skiplabel2:
         Dim ind As Integer
         Dim locus As Integer
         Dim GENEPOP As New CGENEPOPGenotypes
-        GENEPOP.ReadGENEPOPFile(strPath)
+        If GENEPOP.ReadGENEPOPFile(strPath) = False Then Return False
 
         If GENEPOP.NPops <> 1 Then
             Call MessageBox.Show("This data set appears to have more than one population in it. Only the first population will be read.", "", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
@@ -1148,13 +1148,15 @@ skiplabel2:
 
     Public ReadOnly Property MaxLAlleleIDs() As Integer
         Get
-
+            ' AlleleIDs makes the default IDs first, which the base class figure reads.
+            Dim IDs(,) As Integer = AlleleIDs
+            Return MaxL_AlleleIDs
         End Get
     End Property
 
     Public Function AlleleFrequenciesToString() As String
         Dim str As New System.Text.StringBuilder
-        Dim MaxL_AlleleIDs As Integer = Me.MaxL_AlleleIDs
+        Dim MaxL_AlleleIDs As Integer = Me.MaxLAlleleIDs
         Dim locus, a As Integer
         Dim freq As Double
 
@@ -1206,13 +1208,13 @@ skiplabel2:
             For ind = 0 To NInds - 1 'individual
                 'get an allele
                 Allele = Genotypes(ind, locus, 0) 'first allele
-                If HaveAllele(Allele) = False Then 'if don't have allele yet then
+                If Allele <> -1 AndAlso HaveAllele(Allele) = False Then 'if don't have allele yet then
                     mNAlleles(locus) = mNAlleles(locus) + 1
                     HaveAllele(Allele) = True
                 End If
 
                 Allele = Genotypes(ind, locus, 1) 'second allele
-                If HaveAllele(Allele) = False Then 'if don't have allele yet then
+                If Allele <> -1 AndAlso HaveAllele(Allele) = False Then 'if don't have allele yet then
                     mNAlleles(locus) = mNAlleles(locus) + 1
                     HaveAllele(Allele) = True
                 End If
@@ -1324,7 +1326,7 @@ skiplabel2:
 
     ''' <summary>
     ''' Zeroing mNInds, mNLoci and mMaxNAlleles makes the lazy properties recompute from the next
-    ''' data. mGenotypeCounts, mAlleleIDs and mLocusIDs are not touched here.
+    ''' data. mGenotypeCounts is cleared too; mAlleleIDs and mLocusIDs are not touched here.
     ''' </summary>
     Public Sub ClearData()
         Dim IDs(0, 0, 0) As Integer
@@ -1344,6 +1346,7 @@ skiplabel2:
         Genotypes = Nothing
         mNAlleles = Nothing
         mSampleSizes = Nothing
+        mGenotypeCounts = Nothing
 
     End Sub
 

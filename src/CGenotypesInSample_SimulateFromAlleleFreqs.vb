@@ -199,6 +199,8 @@ Public Class CGenotypesInSample_SimulateFromAlleleFreqs
         'array with IDs for every individual
         ReDim mLocusIDs(mNLoci - 1)
         'array with IDs for loci
+        ReDim mSampleSizes(mNLoci - 1)
+        ReDim mAlleleIDs(mNLoci - 1, mmNAlleles - 1)
 
 
         'Identify individuals (by name)
@@ -245,11 +247,13 @@ Public Class CGenotypesInSample_SimulateFromAlleleFreqs
                     uhmm(ur) = True
                     NAlleles(j) = NAlleles(j) + 1
                     num(ur) = NAlleles(j) - 1
+                    mAlleleIDs(j, num(ur)) = "A" & ur + 1
                 End If
                 If Not (uhmm(ue)) Then
                     uhmm(ue) = True
                     NAlleles(j) = NAlleles(j) + 1
                     num(ue) = NAlleles(j) - 1
+                    mAlleleIDs(j, num(ue)) = "A" & ue + 1
                 End If
 
                 mGenotypes(i, j, 0) = num(ur)
@@ -260,7 +264,10 @@ Public Class CGenotypesInSample_SimulateFromAlleleFreqs
             ' mMaxNAlleles only grows and is not reset at the start, so it keeps the largest value
             ' this object has seen. The count and frequency arrays are sized from it.
             If NAlleles(j) > mMaxNAlleles Then mMaxNAlleles = NAlleles(j)
+            ' No genotype is missing here, so every locus has 2·NInds allele copies.
+            mSampleSizes(j) = 2 * mNInds
         Next
+        ReDim Preserve mAlleleIDs(mNLoci - 1, MaxNAlleles - 1)
 
         'Calculate allele frequencies for every locus
         ReDim mAlleleCounts(mNLoci - 1, MaxNAlleles - 1)

@@ -399,6 +399,7 @@ Public Class CGenotypesInSamples
             .mNIndsPerPop = GenCo.NIndsPerPop
             .mSampleSizes = GenCo.SampleSizes
         End With
+        Return True
 
     End Function
 
@@ -424,6 +425,7 @@ Public Class CGenotypesInSamples
             .mNIndsPerPop = GenCo.NIndsPerPop
             .mSampleSizes = GenCo.SampleSizes
         End With
+        Return True
 
     End Function
     Public ReadOnly Property Hexp() As Double(,)

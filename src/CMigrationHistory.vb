@@ -156,6 +156,8 @@ Public Class CMigrationHistory
             FileProcedures.Files_ReadArrayFromTextFileSelectedByUser("Evolutionary History (*.*)|*.*", _
                 strPath, strFileLines, bReadSubroutineWorked)
             If (Not bReadSubroutineWorked) Then GoTo skipReadMigrationEvolutionaryHistoryFromFile
+        Else
+            FileProcedures.Files_ReadArrayFromFilePath(strPath, strFileLines)
         End If
 
         '==========================ID==============================
@@ -201,6 +203,7 @@ Public Class CMigrationHistory
                 bSuccess = False
                 GoTo skipReadMigrationEvolutionaryHistoryFromFile
         End Select
+        MutationModel = s
 
         '=========================Get Mutation Rate =======================
         i = ArrayProcedures.Arrays_IndexOfStringBeginningWithString(strFileLines, "MUTATION RATE=")
@@ -247,6 +250,21 @@ Public Class CMigrationHistory
             Strings.Strings_GetNextString(dumTemp, strTemp2, "TAB", "SPACE", "", "", "", "")
             Strings.Strings_GetNextString(dumTemp, v, "TAB", "SPACE", "", "", "", "")
             Ne(j) = CInt(v)
+        Next j
+
+        '=========================Get Migration Matrix =======================
+        ReDim M(0 To NSamples - 1, 0 To NSamples - 1)
+        i = ArrayProcedures.Arrays_IndexOfStringBeginningWithString(strFileLines, "BEGIN M")
+        ' Laid out like the Ne block: each line covers one sample, its label first, then its
+        ' rates M(j, 0) to M(j, NSamples - 1).
+        For j = 0 To NSamples - 1
+            i = i + 1
+            dumTemp = strFileLines(i)
+            Strings.Strings_GetNextString(dumTemp, strTemp2, "TAB", "SPACE", "", "", "", "")
+            For k As Int32 = 0 To NSamples - 1
+                Strings.Strings_GetNextString(dumTemp, v, "TAB", "SPACE", "", "", "", "")
+                M(j, k) = CDbl(v)
+            Next k
         Next j
         bSuccess = True
 ' Every early exit jumps here with bSuccess still False. Only a read that reaches the end returns

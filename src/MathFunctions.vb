@@ -15,6 +15,14 @@ Public Module MathFunctions
     Public Function IntegerIsEven(ByVal x As Integer) As Boolean
         If x / 2 = Int(x / 2) Then IntegerIsEven = True
     End Function
+    '-smaller of two numbers
+    Public Function Minimum(ByVal x As Double, ByVal y As Double) As Double
+        If x < y Then Minimum = x Else Minimum = y
+    End Function
+    '-larger of two numbers
+    Public Function Maximum(ByVal x As Double, ByVal y As Double) As Double
+        If x > y Then Maximum = x Else Maximum = y
+    End Function
 
 #End Region
 

@@ -200,7 +200,7 @@ Public Module RandomNumbers
 
     Public Function DirichletUniform(ByVal k As Int32) As Double()
         Dim zu, zd As Double
-        Dim es(k), fs(k + 2) As Double
+        Dim es(k), fs(k - 1) As Double
         For i As Int32 = 0 To k - 1
             ' Normalised unit exponentials are uniform on the simplex. The last share is 1 minus
             ' the others, so the first k entries sum to 1 up to rounding.
@@ -432,9 +432,9 @@ Public Module RandomNumbers
         Dim j As Int32
         Dim n As Int32 = ArrayProcedures.Arrays_Sum(f)
         Dim m As Int32 = f.Length
-        ' t takes n + 1 values, 0 to n inclusive, and the first index whose running count reaches
-        ' t is returned. With f = {2, 3}, t from 0 to 2 gives 0 and t from 3 to 5 gives 1.
-        Dim t As Double = RandomInteger(0, n)
+        ' t takes n values, 1 to n inclusive, and the first index whose running count reaches
+        ' t is returned. With f = {2, 3}, t from 1 to 2 gives 0 and t from 3 to 5 gives 1.
+        Dim t As Double = RandomInteger(1, n)
         Dim s As Double
         For i As Int32 = 0 To m - 1
             s += f(i)

@@ -70,7 +70,20 @@ Public Module RelatednessCalculations
                                  ByVal p1 As Integer, ByVal p2 As Integer, _
                                  ByVal j1_freq As Double, ByVal j2_freq As Double, ByVal p1_freq As Double, ByVal p2_freq As Double) _
                              As Double
+        'Natural log of the odds that (p1, p2) is a parent of juvenile (j1, j2) rather than
+        'unrelated to it. A juvenile this parent cannot have gives negative infinity.
+        Dim ProbParent, ProbUnrelated As Double
 
+        ' A missing allele gives 0, so this locus adds no information.
+        If j1 = -1 Or j2 = -1 Or p1 = -1 Or p2 = -1 Then Return 0
+
+        ProbParent = TransmissionProbability_OneParentUnknown(p1, p2, j1, j2, j1_freq, j2_freq)
+        If j1 = j2 Then
+            ProbUnrelated = j1_freq ^ 2
+        Else
+            ProbUnrelated = 2 * j1_freq * j2_freq
+        End If
+        Return Log(ProbParent / ProbUnrelated)
     End Function
 
     ''' <summary>

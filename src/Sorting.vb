@@ -379,6 +379,8 @@ Public Module Sorting
 
         'Repopulate original CList() array
         ReDim CList(N - 1)
+        ' After the last combination Temp is -1, so CList stays all zero and the next call starts again.
+        If Temp(0) = -1 Then Exit Sub
         For i = 0 To k - 1
             n_k = Temp(i)
             CList(n_k) = 1

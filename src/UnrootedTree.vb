@@ -464,15 +464,15 @@ Public Class UnrootedTree
 
         If strDescendent(0) < strDescendent(1) Then
             strNexus = "(" & strDescendent(0)
-            strNexus = strNexus & ":" & CStr(BranchLength1)
+            strNexus = strNexus & ":" & CStr(BranchLength1 / 2)
             strNexus = strNexus & ", " & strDescendent(1)
-            strNexus = strNexus & ":" & CStr(BranchLength1)
+            strNexus = strNexus & ":" & CStr(BranchLength1 / 2)
             strNexus = strNexus & ")"
         Else
             strNexus = "(" & strDescendent(1)
-            strNexus = strNexus & ":" & CStr(BranchLength1)
+            strNexus = strNexus & ":" & CStr(BranchLength1 / 2)
             strNexus = strNexus & ", " & strDescendent(0)
-            strNexus = strNexus & ":" & CStr(BranchLength1)
+            strNexus = strNexus & ":" & CStr(BranchLength1 / 2)
             strNexus = strNexus & ")"
         End If
 
@@ -824,6 +824,8 @@ Public Class UnrootedTree
         'close out the file
         strTreeView = strTreeView & "ENDBLOCK;"
 
+        ' Files_WriteToFile appends, so the file is started empty.
+        Files_MakeTextFile(strFileName)
         Files_WriteToFile(strFileName, strTreeView)
 
     End Sub

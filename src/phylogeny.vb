@@ -152,8 +152,9 @@ Public Module Phylogeny
             Next i
         Next tt
         '---------make the end string for Trees(,)
-        a = Trees(0, 1)
-        ' The last two remaining nodes are joined directly.
+        a = Trees(0, 1) / 2
+        ' The last two remaining nodes are joined directly, their distance split between the two
+        ' branches.
         If Labels(0) < Labels(1) Then
             sTree = "(" & Labels(0)
             sTree &= ":" & a
