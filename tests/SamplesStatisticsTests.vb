@@ -1,0 +1,66 @@
+Imports prisanix
+Imports Xunit
+
+Public Class SamplesStatisticsTests
+
+    <Fact>
+    Public Sub DiversityAndDifferentiationAmongSamples()
+        Dim s As New CGenotypesInSamples
+        Assert.True(s.ReadGENEPOPFile(TwoSampleGenepop()))
+        ' North at L1: frequencies 0.5 and 0.5 over 6 copies, 0.5 * 6 / 5.
+        Assert.Equal(0.6, s.Hexp(0, 0), 6)
+        Assert.Equal(0.5, s.HexpPopAvg()(1), 6)
+        Assert.Equal(0.55, s.HexpLocusAvg()(0), 6)
+        Assert.Equal(3.2 / 6, s.HexpGlobal(), 6)
+        Assert.Contains("0.60", s.HexpToString())
+        ' Nei's distance from the sample-size corrected homozygosities worked by hand.
+        Dim Jx = (0.6 + 0.6 + 0.625 * 4 / 3) / 3, Jy = 0.625 * 4 / 3, Jxy = (0.125 + 0.125 + 0.375) / 3
+        Assert.Equal(-Math.Log(Jxy / Math.Sqrt(Jx * Jy)), s.Ds()(0, 1), 6)
+        Dim theta = s.ThetaWCPairwise()
+        Assert.Equal(theta(0, 1), theta(1, 0))
+        Assert.Equal(s.ThetaWC(), theta(0, 1), 6)
+        Assert.Contains(theta(0, 1).ToString("0.0000"), s.ThetaWCPairwiseToString())
+        Dim ru = s.ThetaWCPairwise_RandomUnion()
+        Assert.InRange(ru(0, 1), 0.0, 1.0)
+        Assert.Contains("0.600", s.PopLocusTableToString(s.Hexp, False, "0.000", vbTab))
+    End Sub
+
+    <Fact>
+    Public Sub ThetaIsOneForFixedDifferencesAndClampedAtZeroForIdenticalSamples()
+        Dim s As New CGenotypesInSamples
+        Assert.True(s.ReadGENEPOPFile(WriteTemp("t", "A", "POP", "a, 0101", "b, 0101", "c, 0101",
+                                                "POP", "d, 0202", "e, 0202", "f, 0202",
+                                                "POP", "g, 0102", "h, 0102", "i, 0102")))
+        Dim theta = s.ThetaWCPairwise()
+        Assert.Equal(1.0, theta(0, 1), 6)
+        Dim same As New CGenotypesInSamples
+        Assert.True(same.ReadGENEPOPFile(WriteTemp("t", "A", "POP", "a, 0102", "b, 0102", "POP", "d, 0102", "e, 0102")))
+        Assert.Equal(0.0, same.ThetaWCPairwise()(0, 1))
+    End Sub
+
+    <Fact>
+    Public Sub HardyWeinbergTestFlagsHeterozygoteDeficiencyOnly()
+        Dim path = WriteTemp("t", "A", "POP",
+                             "a, 0101", "b, 0101", "c, 0101", "d, 0101", "e, 0101",
+                             "f, 0202", "g, 0202", "h, 0202", "i, 0202", "j, 0202",
+                             "POP",
+                             "k, 0102", "l, 0102", "m, 0102", "n, 0102", "o, 0102",
+                             "p, 0102", "q, 0102", "r, 0102", "s, 0102", "t, 0102")
+        Dim s As New CGenotypesInSamples
+        Assert.True(s.ReadGENEPOPFile(path))
+        Dim p = s.HWTestPValuesRoussetRaymond(200)
+        Assert.Equal(0.0, p(0, 0))
+        Assert.True(p(1, 0) > 0.9)
+        Assert.Contains("NRandomizations = 200", s.HWTestResultsToString(200))
+
+        Dim one As New CGenotypesInSample
+        Assert.True(one.ReadDataFromGENEPOPFile_SinglePopulation(ReadGenepop(path), 1))
+        Assert.True(one.HWTestPValuesRoussetRaymond(200)(0) > 0.9)
+    End Sub
+
+    Private Function ReadGenepop(path As String) As CGENEPOPGenotypes
+        Dim g As New CGENEPOPGenotypes
+        g.ReadGENEPOPFile(path)
+        Return g
+    End Function
+End Class
