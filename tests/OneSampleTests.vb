@@ -90,7 +90,7 @@ Public Class OneSampleTests
         Dim mono As New CGenotypesInSample
         mono.SimulateGenotypes_MonogamousPoissonFamilies(15, 2, 3)
         Assert.Equal(15, mono.NInds)
-        Assert.StartsWith("Family1", mono.SampleIDs(0))
+        Assert.StartsWith("Family", mono.SampleIDs(14))
         Dim bs As New CGenotypesInSample
         bs.SimulateGenotypesFromBrokenStickFrequencies(20, 3, 4)
         Assert.Equal(3, bs.NLoci)

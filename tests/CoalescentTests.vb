@@ -1,0 +1,78 @@
+Imports prisanix
+Imports Xunit
+
+Public Class CoalescentTests
+
+    Private Function HistoryFile(model As String, rate As String) As String
+        Return WriteTemp("Migration history", "ID=two demes", "NUMBER OF SAMPLES=2", "NUMBER OF LOCI=3",
+                         "MUTATION MODEL=" & model, "MUTATION RATE=" & rate, "NUMBER OF GENES SAMPLED=10,20",
+                         "BEGIN Ne", "A 500", "B 1000",
+                         "BEGIN M", "A 0 0.001", "B 0.002 0")
+    End Function
+
+    <Fact>
+    Public Sub ReadsAMigrationHistoryFileAndSimulatesFromIt()
+        Dim h As New CMigrationHistory
+        Assert.True(h.ReadMigrationEvolutionaryHistoryFromFile(HistoryFile("IAM", "10^-3")))
+        Assert.Equal("two demes", h.ID)
+        Assert.Equal(2, h.NSamples)
+        Assert.Equal(3, h.NLoci)
+        Assert.Equal("IAM", h.MutationModel)
+        Assert.Equal(0.001, h.u, 12)
+        Assert.Equal(New Integer() {10, 20}, h.NGenesPerSample)
+        Assert.Equal(New Integer() {500, 1000}, h.Ne)
+        Assert.Equal(New Double(,) {{0, 0.001}, {0.002, 0}}, h.M)
+
+        Dim s As New CGenotypesInSamples
+        Assert.True(s.SimulateCoalescentData_Migration(h))
+        Assert.Equal(New Integer() {5, 10}, s.NIndsPerPop)
+        Assert.Equal(20, s.SampleSizes(1, 2))
+        Assert.InRange(s.HexpGlobal(), 0.0, 1.0)
+        s.ThetaWCPairwise()
+
+        Dim k As New CMigrationHistory
+        Assert.True(k.ReadMigrationEvolutionaryHistoryFromFile(HistoryFile("K_IAM", "4")))
+        Dim sk As New CGenotypesInSamples
+        Assert.True(sk.SimulateCoalescentData_Migration(k))
+        Assert.Equal(New Integer() {4, 4, 4}, sk.NAlleles)
+    End Sub
+
+    <Fact>
+    Public Sub MakesMigrationMatrices()
+        Dim h As New CMigrationHistory
+        h.MakeMigEvoHist_IslandModel(2, 10, 4, 100, 0.3, 0.001, "IAM")
+        Assert.Equal(0.1, h.M(0, 3), 9)
+        Assert.Equal(0.9, h.M(2, 2), 9)
+        h.MakeMigEvoHist_GridSteppingStones(2, 10, 9, 100, 0.2, 0.001, "IAM")
+        Dim row4 = Enumerable.Range(0, 9).Select(Function(j) h.M(4, j)).ToArray()
+        Assert.Equal(New Double() {0, 0.2, 0, 0.2, 0, 0.2, 0, 0.2, 0}, row4)
+        Assert.Equal(0.0, h.M(2, 3))
+        Assert.Throws(Of Exception)(Sub() h.MakeMigEvoHist_GridSteppingStones(2, 10, 8, 100, 0.2, 0.001, "IAM"))
+        h.MakeMigEvoHist_LinearSteppingStones(2, 10, 3, 100, 0.05, 0.001, "IAM")
+        Assert.Equal(New Double(,) {{0, 0.05, 0}, {0.05, 0, 0.05}, {0, 0.05, 0}}, h.M)
+        h.MakeMigEvoHist_ArbitraryMigrationMatrix(2, 10, 2, 100, New Double(,) {{0, 0.01}, {0.02, 0}}, 0.001, "IAM")
+        Assert.Equal(0.02, h.M(1, 0))
+        Assert.Equal(New Integer() {10, 10}, h.NGenesPerSample)
+    End Sub
+
+    <Fact>
+    Public Sub SimulatesIsolationHistoriesUnderEachMutationModel()
+        For Each model In {"IAM", "K_IAM", "SSM"}
+            Dim iso As New CIsolationHistory
+            iso.MakeIsoHist_PerfectBifurcatingTree(4, 100, 2, 6, model, If(model = "K_IAM", 3, 0.01), 50, 100)
+            Assert.Equal(New Integer() {0, 50, 100}, iso.TimePeriods)
+            Assert.Equal(7, iso.NPopsTotal)
+            Assert.Equal(3, iso.AncestralPopulations.Count)
+            Dim s As New CGenotypesInSamples
+            Assert.True(s.SimulateCoalescentData_Isolation(iso))
+            Assert.Equal(New Integer() {3, 3, 3, 3}, s.NIndsPerPop)
+            For l = 0 To 1
+                Dim sum As Double = 0
+                For a = 0 To s.NAlleles(l) - 1
+                    sum += s.AlleleFrequencies(0, l, a)
+                Next
+                Assert.Equal(1.0, sum, 9)
+            Next
+        Next
+    End Sub
+End Class
