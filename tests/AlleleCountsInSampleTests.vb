@@ -21,12 +21,13 @@ Public Class AlleleCountsInSampleTests
 
     <Fact>
     Public Sub CountsFilledInByTheCallerGiveSampleSizesAndFrequencies()
-        Dim s As New AlleleCountsInSample With {.NLoci = 2, .AlleleCounts = New Integer(,) {{3, 1, 0}, {2, 2, 4}}}
-        Assert.Equal(New Integer() {4, 8}, s.SampleSizes)
-        Assert.Equal(New Integer() {2, 3}, s.NAlleles)
+        Dim counts = New Integer(,) {{3, 1, 0}, {2, 2, 4}}
+        Dim s As New AlleleCountsInSample With {.NLoci = 2, .AlleleCounts = counts}
         Assert.Equal(0.75, s.AlleleFrequencies(0, 0))
         Assert.Equal(0.5, s.AlleleFrequencies(1, 2))
-        Assert.Equal(3, s.MaxNAlleles)
+        Assert.Equal(New Integer() {4, 8}, s.SampleSizes)
+        Assert.Equal(New Integer() {2, 3}, s.NAlleles)
+        Assert.Equal(3, New AlleleCountsInSample With {.NLoci = 2, .AlleleCounts = counts}.MaxNAlleles)
     End Sub
 
     <Fact>

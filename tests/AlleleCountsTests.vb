@@ -42,22 +42,22 @@ Public Class AlleleCountsTests
     <Fact>
     Public Sub AddingAllelesUpdatesFrequenciesAndWidensTheArrays()
         Dim a = FromGenepop()
+        a.AddAlleleID(1, "107")
+        Assert.Equal(4, a.NAlleles(1))
+        Assert.Contains("107", a.AlleleCountsToString())
+        Assert.Equal(2, a.NumberAllelesInSamples()(0, 1))
         Assert.Equal(0.0, a.AlleleFrequencies(0, 0, 2))
         a.AddAllele(0, 0, "3")
         Assert.Equal(1 / 7, a.AlleleFrequencies(0, 0, 2), 6)
         a.AddAllele(1, 0, "4")
         Assert.Equal(4, a.MaxNAlleles)
         Assert.InRange(a.ThetaWC(), 0.0, 1.0)
-        a.AddAlleleID(1, "107")
-        Assert.Equal(4, a.NAlleles(1))
-        Assert.Contains("107", a.AlleleCountsToString())
-        Assert.Equal(2, a.NumberAllelesInSamples()(0, 1))
     End Sub
 
     <Fact>
     Public Sub RemovingEmptyAllelesLeavesNoStaleCounts()
         Dim a As New AlleleCountsInSamples
-        Assert.True(a.OpenSPAMBaseline(WriteTemp("# North", "L1 3 0 2", "# South", "L1 1 0 4")))
+        Assert.True(a.OpenSPAMBaseline(WriteTemp("# North", "L1 3 0 2", "L2 1 1 1", "# South", "L1 1 0 4", "L2 1 2 1")))
         Dim before = a.ThetaWC()
         a.RemoveAllelesWithZeroCount()
         Assert.Equal(2, a.NAlleles(0))

@@ -53,6 +53,8 @@ Public Class CoalescentTests
         h.MakeMigEvoHist_ArbitraryMigrationMatrix(2, 10, 2, 100, New Double(,) {{0, 0.01}, {0.02, 0}}, 0.001, "IAM")
         Assert.Equal(0.02, h.M(1, 0))
         Assert.Equal(New Integer() {10, 10}, h.NGenesPerSample)
+        h.MakeMigEvoHist_IslandModel(2, 10, 2, 100, 0.01, 0.01, "SSM")
+        Assert.True(New CGenotypesInSamples().SimulateCoalescentData_Migration(h))
     End Sub
 
     <Fact>

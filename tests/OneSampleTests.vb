@@ -105,6 +105,9 @@ Public Class OneSampleTests
         Dim b As New CGenotypesInSample
         b.SimulateGenotypes_RUG(2, 2, 8, 2, 3)
         Assert.Contains("Locus2", b.AlleleFrequenciesToString())
+        Dim c As New CGenotypesInSample
+        c.SimulateGenotypes_Families(2, 4, 2, 3)
+        Assert.Equal(1, c.MaxLAlleleIDs)
     End Sub
 
     <Fact>
