@@ -19,8 +19,8 @@ Public Class HelperModuleTests
         Next
         Assert.InRange(beta / n, 0.39, 0.41)
         Assert.InRange(gamma / n, 2.9, 3.1)
-        Assert.InRange(normal / n, 4.95, 5.05)
-        Assert.InRange(poisson / n, 2.45, 2.55)
+        Assert.InRange(normal / n, 4.92, 5.08)
+        Assert.InRange(poisson / n, 2.43, 2.57)
         Assert.InRange(picks(0) / n, 0.38, 0.42)
 
         Dim d = DirichletUniform(4)

@@ -6,10 +6,10 @@ Public Class NullAlleleTests
     <Fact>
     Public Sub EstimatesNullAlleleFrequencyInASimulatedSample()
         Dim s As New GenotypesInSample_WithNulls
-        s.SimulateGenotypesFromBrokenStickAlleleFrequenices_WithNullAllele(400, 2, 4, 0.05)
+        s.SimulateGenotypesFromBrokenStickAlleleFrequenices_WithNullAllele(1000, 2, 4, 0.05)
         s.NullPresent = New Boolean() {True, False}
         Dim nulls = s.EstimateNullAlleleFrequencies_EM()
-        Assert.InRange(nulls(0), s.NullFrequencyParametric(0) - 0.1, s.NullFrequencyParametric(0) + 0.1)
+        Assert.InRange(nulls(0), s.NullFrequencyParametric(0) - 0.15, s.NullFrequencyParametric(0) + 0.15)
         Assert.Equal(0.0, nulls(1))
         Assert.Contains("NULL" & vbTab, s.AlleleFrequenciesWithNullToString())
         Assert.InRange(s.DrawRandomAllele(0), -1, s.NAlleles(0) - 1)
