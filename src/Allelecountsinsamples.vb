@@ -260,7 +260,7 @@ Public Class AlleleCountsInSamples
                 Exit For
             End If
         Next i
-        ' The ID table and the counts are widened here. Counts and sample sizes are left unchanged.
+        ' The ID table and the count array are widened together. No count or sample size changes.
         If blnFound = False Then
             'add new allele
             NAlleles(locus) += 1
