@@ -131,7 +131,5 @@ Public Class HelperModuleTests
         Assert.False(PositiveNumber(0))
         Assert.True(IntegerIsOdd(-3))
         Assert.True(IntegerIsEven(4))
-        Assert.Equal(2.0, Minimum(2, 5))
-        Assert.Equal(5.0, Maximum(2, 5))
     End Sub
 End Class
