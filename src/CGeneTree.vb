@@ -717,8 +717,9 @@ AccountedFor:
     Public Function RenumberTreeTips() As Integer
         Dim i As Integer, j As Integer
         Dim NAlleles As Integer
-        Dim NAllelesAlreadyCounted(ArrayProcedures.MaxArray(GeneticIDs)) As Integer
-        Dim TipAlreadyCounted(ArrayProcedures.MaxArray(GeneticIDs)) As Boolean
+        Dim MaxID As Integer = ArrayProcedures.MaxArray(GeneticIDs)
+        Dim NAllelesAlreadyCounted(MaxID) As Integer
+        Dim TipAlreadyCounted(MaxID) As Boolean
 
         ' Genetic IDs are relabelled 0, 1, 2, ... in order of first appearance by node index. For
         ' example, 5, 2, 5, 7 becomes 0, 1, 0, 2. The arrays are sized by the largest incoming ID,
