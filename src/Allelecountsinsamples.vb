@@ -790,6 +790,7 @@ Public Class AlleleCountsInSamples
         End If
         mblnCalculatedAlleleFrequencies = False
         mblnCalculatedAlleleCountsGlobal = False
+        mAlleleCountsToString = ""
 
 
     End Sub
@@ -1234,6 +1235,7 @@ errorhandler:
         ' Slot order has changed, so cached frequencies and global counts no longer line up.
         mblnCalculatedAlleleFrequencies = False
         mblnCalculatedAlleleCountsGlobal = False
+        mAlleleCountsToString = ""
     End Sub
 
     Private Sub SortAlleleIDsStrings()

@@ -156,7 +156,7 @@ Public Class CGenotypesCoalescent
         ReDim mNIndsPerPop(mNPops - 1)
         For p = 0 To mNPops - 1
             For l = 0 To MigHist.NLoci - 1
-                mSampleSizes(p, l) = MigHist.NGenesPerSample(p)
+                mSampleSizes(p, l) = 2 * Int(MigHist.NGenesPerSample(p) / 2)
             Next l
         Next p
         For p = 0 To mNPops - 1
@@ -184,7 +184,7 @@ Public Class CGenotypesCoalescent
             ' second population takes tips 4 and 5.
             last_gi = 0
             For p = 0 To mNPops - 1
-                For i = 0 To MigHist.NGenesPerSample(p) / 2 - 1
+                For i = 0 To mNIndsPerPop(p) - 1
                     ' assign alleles to first gene
                     a = lGeneTree.GeneticIDs(last_gi)
                     mGenotypes(p, i, l, 0) = a
@@ -196,6 +196,8 @@ Public Class CGenotypesCoalescent
                     mAlleleCounts(p, l, a) = mAlleleCounts(p, l, a) + 1
                     last_gi = last_gi + 1
                 Next i
+                ' The odd gene of a sample belongs to no individual and is skipped.
+                last_gi = last_gi + MigHist.NGenesPerSample(p) Mod 2
             Next p
             lGeneTree = Nothing
         Next l
@@ -239,7 +241,7 @@ Public Class CGenotypesCoalescent
         Next p
         For p = 0 To mNPops - 1
             For l = 0 To mNLoci - 1
-                mSampleSizes(p, l) = IsoHist.SampleSizes(p)
+                mSampleSizes(p, l) = 2 * Int(IsoHist.SampleSizes(p) / 2)
             Next l
         Next p
         ReDim mGenotypes(mNPops - 1, mMaxNIndsPerPop - 1, mNLoci - 1, 1)
@@ -256,7 +258,7 @@ Public Class CGenotypesCoalescent
             If mNAlleles(l) > mMaxNAlleles Then mMaxNAlleles = mNAlleles(l)
             last_gi = 0
             For p = 0 To mNPops - 1
-                For i = 0 To IsoHist.SampleSizes(p) / 2 - 1
+                For i = 0 To mNIndsPerPop(p) - 1
                     ' assign alleles to first gene
                     a = lGeneTree.GeneticIDs(last_gi)
                     mGenotypes(p, i, l, 0) = a
@@ -268,6 +270,7 @@ Public Class CGenotypesCoalescent
                     mAlleleCounts(p, l, a) = mAlleleCounts(p, l, a) + 1
                     last_gi = last_gi + 1
                 Next i
+                last_gi = last_gi + IsoHist.SampleSizes(p) Mod 2
             Next p
             lGeneTree = Nothing
         Next l

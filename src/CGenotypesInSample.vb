@@ -33,8 +33,8 @@ Public Class CGenotypesInSample
     ''' <summary>
     ''' Permutation test of Hardy-Weinberg fit at each locus. The observed U statistic is compared
     ''' with the U statistic after NRandomizations shuffles of all allele copies among individuals.
-    ''' Only strictly greater values are counted, so ties do not add to the p-value. For example, 37
-    ''' of 1000 shuffles exceeding the observed value gives 0.037.
+    ''' Values at least as large are counted, ties included. For example, 37 of 1000 shuffles
+    ''' reaching the observed value gives 0.037.
     ''' </summary>
     Public Function HWTestPValuesRoussetRaymond(ByVal NRandomizations As Double) As Double()
         'UStat
@@ -63,7 +63,7 @@ Public Class CGenotypesInSample
                 Call RandomNumbers.RandomizeArray(GenotypeList)
 
                 UstatRand = UStat(Locus, GenotypeList)
-                If UstatRand > Ustat1 Then
+                If UstatRand >= Ustat1 Then
                     PValues(Locus) = PValues(Locus) + 1
                 End If
 

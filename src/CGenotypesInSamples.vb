@@ -1354,9 +1354,9 @@ Public Class CGenotypesInSamples
                             End If
                         End If
                     Next
-                    ' Only randomizations with a strictly larger statistic are counted; ties add
-                    ' nothing. After dividing by NRandomizations the value lies between 0 and 1.
-                    If LocusPvalue > he_aux Then
+                    ' Randomizations with a statistic at least as large are counted, ties included.
+                    ' After dividing by NRandomizations the value lies between 0 and 1.
+                    If LocusPvalue >= he_aux Then
                         PvaluesgenotypeRej(population, locus) += 1
                     End If
 

@@ -27,14 +27,14 @@ Public Module FileProcedures
     Public Sub ClearDesktopLog()
         ' Clears a log file on the desktop and initializes it for writing
 
-        Call Files_MakeTextFile("C:\Documents and Settings\someuser\Desktop\log.txt") ' clear the file
+        Call Files_MakeTextFile(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Desktop), "log.txt")) ' clear the file
 
     End Sub
 
     '= WriteToDesktopLog ============================================================
     Public Sub WriteToDesktopLog(ByVal strOut As String)
         ' Writes a string output to a text file on the desktop
-        Call Files_WriteToFile("C:\Documents and Settings\someuser\Desktop\log.txt", strOut)
+        Call Files_WriteToFile(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Desktop), "log.txt"), strOut)
     End Sub
     '= Files_GetFileNameToSaveAs ====================================================
     Public Function Files_GetFileNameToSaveAs(ByVal strFilter As String, _

@@ -121,15 +121,12 @@ EndOfSub:
         Next
 
         For k = 0 To Size - 1
-            If Temp(k, k) = 0 Then
-                For n = k + 1 To Size - 1
-                    If Temp(n, k) <> 0 Then
-                        CL = n
-                        GoTo SwitchLines
-                    End If
-                Next n
-SwitchLines:
-
+            ' Partial pivoting: the row at or below k with the largest absolute value in column k.
+            CL = k
+            For n = k + 1 To Size - 1
+                If Math.Abs(CDbl(Temp(n, k))) > Math.Abs(CDbl(Temp(CL, k))) Then CL = n
+            Next n
+            If CL <> k Then
                 ' Columns left of k are already zero in both rows, so the swap starts at k.
                 For m = k To Size * 2 - 1
                     a = Temp(k, m)

@@ -5,7 +5,7 @@ Public Class CoalescentTests
 
     Private Function HistoryFile(model As String, rate As String) As String
         Return WriteTemp("Migration history", "ID=two demes", "NUMBER OF SAMPLES=2", "NUMBER OF LOCI=3",
-                         "MUTATION MODEL=" & model, "MUTATION RATE=" & rate, "NUMBER OF GENES SAMPLED=10,20",
+                         "MUTATION MODEL=" & model, "MUTATION RATE=" & rate, "NUMBER OF GENES SAMPLED=9,20",
                          "BEGIN Ne", "A 500", "B 1000",
                          "BEGIN M", "A 0 0.001", "B 0.002 0")
     End Function
@@ -19,14 +19,16 @@ Public Class CoalescentTests
         Assert.Equal(3, h.NLoci)
         Assert.Equal("IAM", h.MutationModel)
         Assert.Equal(0.001, h.u, 12)
-        Assert.Equal(New Integer() {10, 20}, h.NGenesPerSample)
+        Assert.Equal(New Integer() {9, 20}, h.NGenesPerSample)
         Assert.Equal(New Integer() {500, 1000}, h.Ne)
         Assert.Equal(New Double(,) {{0, 0.001}, {0.002, 0}}, h.M)
 
         Dim s As New CGenotypesInSamples
         Assert.True(s.SimulateCoalescentData_Migration(h))
-        Assert.Equal(New Integer() {5, 10}, s.NIndsPerPop)
+        ' Nine genes make four individuals; the odd gene is left out of the counts.
+        Assert.Equal(New Integer() {4, 10}, s.NIndsPerPop)
         Assert.Equal(20, s.SampleSizes(1, 2))
+        Assert.Equal(1.0, Enumerable.Range(0, s.NAlleles(0)).Sum(Function(a) s.AlleleFrequencies(0, 0, a)), 9)
         Assert.InRange(s.HexpGlobal(), 0.0, 1.0)
         s.ThetaWCPairwise()
 
@@ -61,19 +63,38 @@ Public Class CoalescentTests
     Public Sub SimulatesIsolationHistoriesUnderEachMutationModel()
         For Each model In {"IAM", "K_IAM", "SSM"}
             Dim iso As New CIsolationHistory
-            iso.MakeIsoHist_PerfectBifurcatingTree(4, 100, 2, 6, model, If(model = "K_IAM", 3, 0.01), 50, 100)
+            iso.MakeIsoHist_PerfectBifurcatingTree(4, 100, 2, 9, model, If(model = "K_IAM", 3, 0.01), 50, 100)
             Assert.Equal(New Integer() {0, 50, 100}, iso.TimePeriods)
             Assert.Equal(7, iso.NPopsTotal)
             Assert.Equal(3, iso.AncestralPopulations.Count)
             Dim s As New CGenotypesInSamples
             Assert.True(s.SimulateCoalescentData_Isolation(iso))
-            Assert.Equal(New Integer() {3, 3, 3, 3}, s.NIndsPerPop)
+            Assert.Equal(New Integer() {4, 4, 4, 4}, s.NIndsPerPop)
             For l = 0 To 1
                 Dim sum As Double = 0
                 For a = 0 To s.NAlleles(l) - 1
                     sum += s.AlleleFrequencies(0, l, a)
                 Next
                 Assert.Equal(1.0, sum, 9)
+            Next
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub TheOddGeneOfASampleGoesToNoOtherSample()
+        ' Samples apart for long share no allele, unless a gene crosses over.
+        Dim iso As New CIsolationHistory
+        iso.MakeIsoHist_PerfectBifurcatingTree(2, 100, 5, 9, "IAM", 0.0001, 100000)
+        Dim mig As New CMigrationHistory
+        mig.MakeMigEvoHist_IslandModel(5, 9, 2, 100, 0.000001, 0.0001, "IAM")
+        Dim split As New CGenotypesInSamples, islands As New CGenotypesInSamples
+        Assert.True(split.SimulateCoalescentData_Isolation(iso))
+        Assert.True(islands.SimulateCoalescentData_Migration(mig))
+        For Each s In {split, islands}
+            For l = 0 To 4
+                For a = 0 To s.NAlleles(l) - 1
+                    Assert.False(s.AlleleCounts(0, l, a) > 0 And s.AlleleCounts(1, l, a) > 0)
+                Next
             Next
         Next
     End Sub

@@ -83,11 +83,16 @@ Public Class HelperModuleTests
     <Fact>
     Public Sub MatrixInversesProductsAndTranspose()
         Dim m = New Double(,) {{4, 7}, {2, 6}}
-        For Each inv In {MatrixInverse_GaussJordan(m), MatrixInverse_GaussElimination(m)}
-            Dim id = MatrixProduct(m, inv)
-            Assert.Equal(1.0, id(0, 0), 9)
-            Assert.Equal(0.0, id(0, 1), 9)
-            Assert.Equal(1.0, id(1, 1), 9)
+        ' In the 4 x 4 matrix the third pivot is 0 but for rounding, so it needs partial pivoting.
+        For Each a In {m, New Double(,) {{3, -4, 3, 4}, {4, -4, 0, -2}, {1, -2, 3, -1}, {-3, 0, 4, -1}}}
+            For Each inv In {MatrixInverse_GaussJordan(a), MatrixInverse_GaussElimination(a)}
+                Dim id = MatrixProduct(a, inv)
+                For i = 0 To a.GetUpperBound(0)
+                    For j = 0 To a.GetUpperBound(0)
+                        Assert.Equal(If(i = j, 1.0, 0.0), id(i, j), 9)
+                    Next
+                Next
+            Next
         Next
         Assert.Equal(New Double() {11, 8}, MatrixProduct(m, New Double() {1, 1}))
         Assert.Equal(New Double(,) {{4, 2}, {7, 6}}, TransposeMatrix(m))
@@ -126,6 +131,13 @@ Public Class HelperModuleTests
         Dim text As String = ""
         Assert.True(Files_GetTextOfFile(path, text))
         Assert.StartsWith("one", text)
+        ' Under Mono XDG_DESKTOP_DIR names the desktop, so the log goes to a folder of the test's.
+        Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", System.IO.Path.Combine(System.IO.Path.GetTempPath(), "desktop"))
+        Dim log = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Desktop), "log.txt")
+        System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(log))
+        ClearDesktopLog()
+        WriteToDesktopLog("logged")
+        Assert.Equal("logged", System.IO.File.ReadAllText(log).Trim())
 
         Assert.True(PositiveNumber(0.1))
         Assert.False(PositiveNumber(0))

@@ -39,23 +39,26 @@ Public Class SamplesStatisticsTests
     End Sub
 
     <Fact>
-    Public Sub HardyWeinbergTestFlagsHeterozygoteDeficiencyOnly()
-        Dim path = WriteTemp("t", "A", "POP",
-                             "a, 0101", "b, 0101", "c, 0101", "d, 0101", "e, 0101",
-                             "f, 0202", "g, 0202", "h, 0202", "i, 0202", "j, 0202",
+    Public Sub HardyWeinbergTestFlagsHeterozygoteDeficiencyOnlyAndCountsTies()
+        ' Locus B is monomorphic: every shuffle ties with the data, so p = 1.
+        Dim path = WriteTemp("t", "A, B", "POP",
+                             "a, 0101 0303", "b, 0101 0303", "c, 0101 0303", "d, 0101 0303", "e, 0101 0303",
+                             "f, 0202 0303", "g, 0202 0303", "h, 0202 0303", "i, 0202 0303", "j, 0202 0303",
                              "POP",
-                             "k, 0102", "l, 0102", "m, 0102", "n, 0102", "o, 0102",
-                             "p, 0102", "q, 0102", "r, 0102", "s, 0102", "t, 0102")
+                             "k, 0102 0303", "l, 0102 0303", "m, 0102 0303", "n, 0102 0303", "o, 0102 0303",
+                             "p, 0102 0303", "q, 0102 0303", "r, 0102 0303", "s, 0102 0303", "t, 0102 0303")
         Dim s As New CGenotypesInSamples
         Assert.True(s.ReadGENEPOPFile(path))
         Dim p = s.HWTestPValuesRoussetRaymond(200)
-        Assert.Equal(0.0, p(0, 0))
+        Assert.True(p(0, 0) < 0.05)
         Assert.True(p(1, 0) > 0.9)
+        Assert.Equal(1.0, p(0, 1))
         Assert.Contains("NRandomizations = 200", s.HWTestResultsToString(200))
 
         Dim one As New CGenotypesInSample
         Assert.True(one.ReadDataFromGENEPOPFile_SinglePopulation(ReadGenepop(path), 1))
         Assert.True(one.HWTestPValuesRoussetRaymond(200)(0) > 0.9)
+        Assert.Equal(1.0, one.HWTestPValuesRoussetRaymond(200)(1))
     End Sub
 
     Private Function ReadGenepop(path As String) As CGENEPOPGenotypes
