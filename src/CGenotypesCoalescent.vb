@@ -155,15 +155,15 @@ Public Class CGenotypesCoalescent
         ' assign values to sample sizes
         ReDim mNIndsPerPop(mNPops - 1)
         For p = 0 To mNPops - 1
-            For l = 0 To MigHist.NLoci - 1
-                mSampleSizes(p, l) = 2 * Int(MigHist.NGenesPerSample(p) / 2)
-            Next l
-        Next p
-        For p = 0 To mNPops - 1
             ' Each individual carries two genes, and Int drops any remainder; for example 7 genes
             ' give 3 individuals.
             mNIndsPerPop(p) = Int(MigHist.NGenesPerSample(p) / 2)
             If mNIndsPerPop(p) > mMaxNIndsPerPop Then mMaxNIndsPerPop = mNIndsPerPop(p)
+        Next p
+        For p = 0 To mNPops - 1
+            For l = 0 To MigHist.NLoci - 1
+                mSampleSizes(p, l) = 2 * mNIndsPerPop(p)
+            Next l
         Next p
         ReDim mGenotypes(mNPops - 1, mMaxNIndsPerPop, mNLoci - 1, 1)
 
@@ -241,7 +241,7 @@ Public Class CGenotypesCoalescent
         Next p
         For p = 0 To mNPops - 1
             For l = 0 To mNLoci - 1
-                mSampleSizes(p, l) = 2 * Int(IsoHist.SampleSizes(p) / 2)
+                mSampleSizes(p, l) = 2 * mNIndsPerPop(p)
             Next l
         Next p
         ReDim mGenotypes(mNPops - 1, mMaxNIndsPerPop - 1, mNLoci - 1, 1)
