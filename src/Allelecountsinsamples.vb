@@ -77,7 +77,8 @@ Public Class AlleleCountsInSamples
 
     ReadOnly Property DataMissing() As Boolean(,)
         Get
-            ' Computed once and kept, so later changes to sample sizes are not reflected.
+            ' Computed once for each data set loaded, so later changes to sample sizes are not
+            ' reflected.
             If mDataMissing Is Nothing Then
                 ReDim mDataMissing(NPops - 1, NLoci - 1)
                 Dim i As Integer
@@ -451,10 +452,10 @@ Public Class AlleleCountsInSamples
                         Homozygote_ii += AlleleFrequencies(j, iLocus, n) ^ 2
                         Homozygote_iii += AlleleFrequencies(i, iLocus, n) * AlleleFrequencies(j, iLocus, n)
                     Next n
-                    ' The n / (n - 1) correction makes sum p^2 unbiased. Example: n = 10 and sum
-                    ' 0.4 give 0.444. A sample size of 1 divides by zero here.
-                    Homozygote_i = Homozygote_i * SampleSizes(i, iLocus) / (SampleSizes(i, iLocus) - 1)
-                    Homozygote_ii = Homozygote_ii * SampleSizes(j, iLocus) / (SampleSizes(j, iLocus) - 1)
+                    ' Nei's correction (n sum p^2 - 1) / (n - 1) makes sum p^2 unbiased. Example:
+                    ' n = 10 and sum 0.4 give 0.333. A sample size of 1 divides by zero here.
+                    Homozygote_i = (Homozygote_i * SampleSizes(i, iLocus) - 1) / (SampleSizes(i, iLocus) - 1)
+                    Homozygote_ii = (Homozygote_ii * SampleSizes(j, iLocus) - 1) / (SampleSizes(j, iLocus) - 1)
 
                     SumHomozygotes += Homozygote_i
                     ProdHomozygotes += Homozygote_ii
@@ -1093,6 +1094,9 @@ Public Class AlleleCountsInSamples
             .mMaxNAlleles = intMaxNAlleles
             ' NAlleles here counts columns, including columns that are zero in every sample.
             .mNAlleles = intSampleSizes
+            ' IDs and missing-data flags of earlier data are dropped, so the defaults are rebuilt.
+            .mAlleleIDs = Nothing
+            .mDataMissing = Nothing
             ' This runs last because sorting reads the fields set above.
             .SortAlleleIDs()
         End With
@@ -1126,6 +1130,8 @@ errorhandler:
             .mAlleleIDs = C.AlleleIDs
             .mMaxNAlleles = C.MaxNAlleles
             .mSampleSizes = C.SampleSizes
+            .mDataMissing = Nothing
+            .mAlleleCountsToString = ""
         End With
 
 

@@ -79,10 +79,10 @@ Public Module ArrayProcedures
         Dim j As String
         Dim k As Integer
 
-        ' k is read before StringToFind goes through Strings_StringWithoutJunk, so the prefix
-        ' length compared is the length of the text as passed in.
-        k = StringToFind.Length
+        ' k is read after StringToFind goes through Strings_StringWithoutJunk, so the prefix
+        ' length compared is the length of the stripped text.
         StringToFind = Strings_StringWithoutJunk(StringToFind, "SPACE", "TAB", "", "", "", "")
+        k = StringToFind.Length
         If StringToFind = "" Then
             Arrays_IndexOfStringBeginningWithString = -1
             Exit Function

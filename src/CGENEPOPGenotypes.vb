@@ -95,8 +95,9 @@ Public Class CGENEPOPGenotypes
         Dim Ind As Integer
         Dim result As Integer
 
-        ' The loop repeats until a non-missing allele (not -1) is drawn. It can only end if the
-        ' population has at least one scored allele copy at this locus.
+        ' The loop repeats until a non-missing allele (not -1) is drawn. With no scored allele
+        ' copy in the population at this locus, -1 is returned at once.
+        If mSampleSizes(pop, locus) = 0 Then Return -1
         Do
             Ind = RandomNumbers.RandomInteger(0, Me.NIndsPerPop(pop) - 1)
             result = mGenotypes(pop, Ind, locus, RandomNumbers.Random01())
@@ -169,6 +170,8 @@ Public Class CGENEPOPGenotypes
 
         Catch
             MessageBox.Show("Unable to open file.", "", Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
+            ReadGENEPOPFile = False
+            Exit Function
         End Try
 
         Try
@@ -213,6 +216,7 @@ Public Class CGENEPOPGenotypes
         'Check if all loci are on one line
         'If they are, get their names
         'If they are not on one line, then count the number of loci there are, and get their names
+        mNLoci = 0
         Try
             ' A POP on the third line means one line of comma-separated locus names. For example,
             ' "L1, L2 ,L3" gives three names with spaces and tabs trimmed.
@@ -250,6 +254,14 @@ Public Class CGENEPOPGenotypes
 
         'Count the number of populations, and find the startline for each population
         'Count the number of samples for each population
+        ' Counts, maxima and cached texts of an earlier read start again.
+        mNPops = 0
+        mMaxNIndsPerPop = 0
+        mMaxNAlleles = 0
+        mIndIDsPadded = Nothing
+        mPopIDsPadded = Nothing
+        mLocusIDsPadded = Nothing
+        mstrAlleleCountsToString = ""
         ReDim PopStartIndex(999)        'maximum number of populations is 1000
         ReDim mNIndsPerPop(999)
         Try

@@ -367,12 +367,12 @@ NextJ:
         blockend = SampleSizes(0) - 1
         For i = 0 To NStrata - 1
             If i > 0 Then
-                blockstart += SampleSizes(i)
+                blockstart += SampleSizes(i - 1)
                 blockend += SampleSizes(i)
             End If
             For i2 = blockstart To blockend
                 'random choose new position (between minsiteindex and i)
-                RI = RandomNumbers.RandomInteger(blockstart, blockend)
+                RI = RandomNumbers.RandomInteger(blockstart, i2)
                 Sorting.SwapIntegers(GeneticIDs(i2), GeneticIDs(RI))
             Next
         Next

@@ -148,8 +148,11 @@ Public Class CGenotypesCoalescent
         mNLoci = MigHist.NLoci
         ReDim mNAlleles(mNLoci - 1)
         ' The number of alleles is unknown until the trees are built, so room is made for allele
-        ' indices 0 to 499. The array is trimmed after the last locus.
+        ' indices 0 to 499, widened when a locus has more. The array is trimmed after the last
+        ' locus. The maxima start again from 0.
         ReDim mAlleleCounts(NPops - 1, mNLoci - 1, 499)
+        mMaxNAlleles = 0
+        mMaxNIndsPerPop = 0
         ReDim mSampleSizes(NPops - 1, mNLoci - 1)
 
         ' assign values to sample sizes
@@ -165,7 +168,7 @@ Public Class CGenotypesCoalescent
                 mSampleSizes(p, l) = 2 * mNIndsPerPop(p)
             Next l
         Next p
-        ReDim mGenotypes(mNPops - 1, mMaxNIndsPerPop, mNLoci - 1, 1)
+        ReDim mGenotypes(mNPops - 1, mMaxNIndsPerPop - 1, mNLoci - 1, 1)
 
         Dim lGeneTree As CGeneTree
         Dim gi, last_gi As Integer
@@ -179,6 +182,7 @@ Public Class CGenotypesCoalescent
             If MigHist.MutationModel = "SSM" Then lGeneTree.MutateSSM(MigHist.u)
             mNAlleles(l) = lGeneTree.RenumberTreeTips()
             If mNAlleles(l) > mMaxNAlleles Then mMaxNAlleles = mNAlleles(l)
+            If mMaxNAlleles > mAlleleCounts.GetLength(2) Then ReDim Preserve mAlleleCounts(mNPops - 1, mNLoci - 1, mMaxNAlleles - 1)
             ' Tree tips are read in sample order, two per individual: population 0 first, then
             ' population 1, and so on. With samples of 4 and 6 genes, the first individual of the
             ' second population takes tips 4 and 5.
@@ -231,6 +235,8 @@ Public Class CGenotypesCoalescent
         mNLoci = IsoHist.NLoci
         ReDim mNAlleles(mNLoci - 1)
         ReDim mAlleleCounts(NPops - 1, mNLoci - 1, 499)
+        mMaxNAlleles = 0
+        mMaxNIndsPerPop = 0
         ReDim mSampleSizes(NPops - 1, mNLoci - 1)
 
         ' assign values to sample sizes
@@ -256,6 +262,7 @@ Public Class CGenotypesCoalescent
             If IsoHist.MutationModel = "SSM" Then lGeneTree.MutateSSM(IsoHist.u)
             mNAlleles(l) = lGeneTree.RenumberTreeTips()
             If mNAlleles(l) > mMaxNAlleles Then mMaxNAlleles = mNAlleles(l)
+            If mMaxNAlleles > mAlleleCounts.GetLength(2) Then ReDim Preserve mAlleleCounts(mNPops - 1, mNLoci - 1, mMaxNAlleles - 1)
             last_gi = 0
             For p = 0 To mNPops - 1
                 For i = 0 To mNIndsPerPop(p) - 1

@@ -187,6 +187,7 @@ skip:
         Dim c, NOffspring As Integer
         Dim FamNo As Integer
         Dim Sex1, Sex2 As Integer
+        ClearData()
         ReDim Genotypes(NFamilies * FamilySize - 1, Nl - 1, 1)
         Dim Alleles() As Double
         Dim Allele1, Allele2, Allele3, Allele4 As Integer
@@ -291,6 +292,7 @@ skip:
         Dim NFathers(NMales - 1) As Integer
         Dim NMothers(NFemales - 1) As Integer
 
+        ClearData()
         ReDim mRelatednessParametric(NOffspring - 1, NOffspring - 1)
         NInds = NOffspring
         ReDim Genotypes(NInds - 1, Nl - 1, 1)
@@ -449,6 +451,7 @@ skip:
         Dim i, x, y, IndNo, ai, FatherNum, MotherNum As Integer
         Dim FamilyOfMother(NOffspring - 1) As Integer
 
+        ClearData()
         NInds = NOffspring
         ReDim Genotypes(NInds - 1, Nl - 1, 1)
         ReDim SampleIDs(NInds - 1)
@@ -706,6 +709,7 @@ skiplabel2:
             Call MessageBox.Show("This data set appears to have more than one population in it. Only the first population will be read.", "", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         End If
 
+        ClearData()
         mNInds = GENEPOP.NIndsPerPop(0)
         mNLoci = GENEPOP.NLoci
         ReDim SampleIDs(mNInds - 1)
@@ -752,6 +756,7 @@ skiplabel2:
         Dim i As Integer
         Dim ind, locus As Integer
 
+        ClearData()
         With Me
             .mNInds = GENEPOP.NIndsPerPop(PopToRead)
             .mNLoci = GENEPOP.NLoci
@@ -1326,7 +1331,7 @@ skiplabel2:
 
     ''' <summary>
     ''' Zeroing mNInds, mNLoci and mMaxNAlleles makes the lazy properties recompute from the next
-    ''' data. mGenotypeCounts is cleared too; mAlleleIDs and mLocusIDs are not touched here.
+    ''' data. mGenotypeCounts and the allele and locus IDs are cleared too.
     ''' </summary>
     Public Sub ClearData()
         Dim IDs(0, 0, 0) As Integer
@@ -1347,6 +1352,9 @@ skiplabel2:
         mNAlleles = Nothing
         mSampleSizes = Nothing
         mGenotypeCounts = Nothing
+        mAlleleIDs = Nothing
+        mLocusIDs = Nothing
+        mLocusIDsPadded = Nothing
 
     End Sub
 

@@ -180,6 +180,7 @@ Public Class CGenotypesInSample_SimulateFromAlleleFreqs
 
         mNLoci = mmNLoci  'number of loci
         mNInds = mmNInds  'sample's size
+        mMaxNAlleles = 0
 
         Dim ur As Integer 'allele ur drawn from distribution table
         Dim ue As Integer 'allele ue drawn from distribution table
@@ -261,8 +262,8 @@ Public Class CGenotypesInSample_SimulateFromAlleleFreqs
             Next
 
 
-            ' mMaxNAlleles only grows and is not reset at the start, so it keeps the largest value
-            ' this object has seen. The count and frequency arrays are sized from it.
+            ' mMaxNAlleles starts at 0 for each simulation and ends as the largest count over its
+            ' loci. The count and frequency arrays are sized from it.
             If NAlleles(j) > mMaxNAlleles Then mMaxNAlleles = NAlleles(j)
             ' No genotype is missing here, so every locus has 2·NInds allele copies.
             mSampleSizes(j) = 2 * mNInds

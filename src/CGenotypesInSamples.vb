@@ -91,7 +91,7 @@ Public Class CGenotypesInSamples
         Get
             Dim i, j As Integer
             ' Missing means no gene copies at all for that population and locus. Computed once on
-            ' first access.
+            ' first access for each data set.
             If mDataMissing Is Nothing Then
                 ReDim mDataMissing(mNPops - 1, mNLoci - 1)
                 For i = 0 To mNPops - 1
@@ -198,7 +198,7 @@ Public Class CGenotypesInSamples
             Dim i As Integer
             If mLocusIDsMaxLength = 0 Then
                 For i = 0 To Me.NLoci - 1
-                    If mLocusIDs(i).Length > mLocusIDsMaxLength Then mLocusIDsMaxLength = mLocusIDs(i).Length
+                    If LocusIDs(i).Length > mLocusIDsMaxLength Then mLocusIDsMaxLength = LocusIDs(i).Length
                 Next
             End If
             ' The width is never less than 5, the length of the "Locus" header, so that header
@@ -314,7 +314,7 @@ Public Class CGenotypesInSamples
         Get
             Dim A, B, i, j, k As Integer
             ' This counts individuals with both alleles present, unlike mSampleSizes, which counts
-            ' gene copies. It is built once and never cleared in this class.
+            ' gene copies. It is built once for each data set read or simulated.
             If mNGenotypesPopLocus Is Nothing Then
 
                 ReDim mNGenotypesPopLocus(mNPops - 1, mNLoci - 1)
@@ -349,9 +349,9 @@ Public Class CGenotypesInSamples
         If Not GP.ReadGENEPOPFile(strpath) Then
             ReadGENEPOPFile = False
         Else
+            ClearDerivedValues()
             With Me
-                ' These fields take the parser's arrays as they are. Values cached here earlier,
-                ' such as Hexp, NGenotypesPopLocus, DataMissing and the ID widths, are not reset.
+                ' These fields take the parser's arrays as they are.
                 .mID = GP.ID
                 .mFileName = strpath
                 .mNLoci = GP.NLoci
@@ -381,6 +381,7 @@ Public Class CGenotypesInSamples
         Dim GenCo As New CGenotypesCoalescent
 
         GenCo.SimulateIsolationData(IsoHist)
+        ClearDerivedValues()
 
         ' Everything is taken from the simulator. mID and mFileName keep their previous values.
         With Me
@@ -408,6 +409,7 @@ Public Class CGenotypesInSamples
         Dim GenCo As New CGenotypesCoalescent
 
         GenCo.SimulateMigrationData(MigHist)
+        ClearDerivedValues()
 
         With Me
             .mNLoci = GenCo.NLoci
@@ -428,11 +430,25 @@ Public Class CGenotypesInSamples
         Return True
 
     End Function
+    ''' <summary>
+    ''' Drops the values cached from earlier data, so they are worked out again from the new data.
+    ''' </summary>
+    Private Sub ClearDerivedValues()
+        mHexp = Nothing
+        mNGenotypesPopLocus = Nothing
+        mDataMissing = Nothing
+        mLocusIDsMaxLength = 0
+        mMaxLengthPopID = 0
+        mIndIDsMaxLength = 0
+        mAlleleIDsMaxLength = 0
+        mstrAlleleCountsToString = ""
+    End Sub
+
     Public ReadOnly Property Hexp() As Double(,)
         Get
             Dim i, j, n As Integer
-            ' Hexp is computed on first access only. Nothing in this class clears mHexp, so later
-            ' changes to frequencies are not reflected.
+            ' Hexp is computed on first access only. Only a new read or simulation clears mHexp,
+            ' so later changes to frequencies are not reflected.
             If mHexp Is Nothing Then
                 ReDim mHexp(mNPops - 1, mNLoci - 1)
                 For i = 0 To mNPops - 1
@@ -592,9 +608,9 @@ Public Class CGenotypesInSamples
                         SLHexpJ += mAlleleFrequencies(j, k, n) ^ 2
                         SL_HxyIJ += mAlleleFrequencies(i, k, n) * mAlleleFrequencies(j, k, n)
                     Next
-                    'Sample size correction - ala Nei, 1973
-                    SLHexpI *= mSampleSizes(i, k) / (mSampleSizes(i, k) - 1)
-                    SLHexpJ *= mSampleSizes(j, k) / (mSampleSizes(j, k) - 1)
+                    'Sample size correction - ala Nei, 1973: (n sum p^2 - 1) / (n - 1)
+                    SLHexpI = (SLHexpI * mSampleSizes(i, k) - 1) / (mSampleSizes(i, k) - 1)
+                    SLHexpJ = (SLHexpJ * mSampleSizes(j, k) - 1) / (mSampleSizes(j, k) - 1)
                     WL_Hexp_I += SLHexpI
                     WL_Hexp_J += SLHexpJ
                     WL_HxyIJ += SL_HxyIJ
@@ -779,7 +795,7 @@ Public Class CGenotypesInSamples
         Dim strOutput As String = "Locus".PadRight(Me.LocusIDsMaxLength) & vbTab & "Na".PadRight(AlleleIDsMaxLength) & vbTab & "Alleles" & vbCrLf
         strOutput &= vbCrLf
         For i = 0 To mNLoci - 1
-            strOutput &= mLocusIDs(i).PadRight(LocusIDsMaxLength) & vbTab & "(" & mNAlleles(i) & ")" & vbTab
+            strOutput &= LocusIDs(i).PadRight(LocusIDsMaxLength) & vbTab & "(" & mNAlleles(i) & ")" & vbTab
             For j = 0 To mNAlleles(i) - 1
                 ' Every allele but the last is padded to the widest allele ID plus 2. The last one
                 ' ends the line unpadded.

@@ -65,6 +65,7 @@ Public Class CIsolationHistory
         ' Each ancestor takes the next two unused indices. This works because ancestors are
         ' numbered in the order they are consumed: 0,1 go to 4; 2,3 to 5; 4,5 to 6.
         DescendantPopNum = 0        'counter for index of descendant populations, which start with index 0
+        AncestralPopulations.Clear()
         For TimePeriod = 1 To NTimePeriods - 1      'loop through times from time period 1
             For Ancestor_j = 1 To TimePeriods(TimePeriod)           'loop through each intermediate population in that time period
                 TempAP = New AncestralPopulation
@@ -77,8 +78,7 @@ Public Class CIsolationHistory
                 DescendantPopNum = DescendantPopNum + 1
                 TempAP.DescendantPopulations(1) = DescendantPopNum
                 DescendantPopNum = DescendantPopNum + 1
-                ' The collection is not cleared here, so a second call appends another tree's
-                ' ancestors after the first.
+                ' The collection is cleared above, so a second call holds only its own tree.
                 AncestralPopulations.Add(TempAP)
             Next Ancestor_j
         Next TimePeriod

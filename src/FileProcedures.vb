@@ -135,19 +135,19 @@ Public Module FileProcedures
         ' reads file one line at a time
         myReader = New IO.StreamReader(strFileName)
         ' The first pass only counts lines so the array can be sized exactly. The second pass
-        ' fills it.
-        Do
+        ' fills it. An empty file gives an empty array.
+        Do While myReader.Peek <> -1
             myReader.ReadLine()
             ArraySize += 1
-        Loop While myReader.Peek <> -1
+        Loop
         myReader.Close()
         ReDim FileArray((ArraySize - 1))
         myReader = New IO.StreamReader(strFileName)
-        Do
+        Do While myReader.Peek <> -1
             ' Surrounding tabs, spaces and stray CR/LF are removed from each line.
             FileArray(Count) = myReader.ReadLine().Trim(vbTab, " ", vbLf, vbCr)
             Count += 1
-        Loop While myReader.Peek <> -1
+        Loop
         myReader.Close()
         myReader = Nothing
 
@@ -169,19 +169,20 @@ Public Module FileProcedures
         Dim myReader As IO.StreamReader
         '------------------------------------------------------------------------------
         ' reads file one line at a time
+        ' An empty file gives an empty array.
         myReader = New IO.StreamReader(strPath)
-        Do
+        Do While myReader.Peek <> -1
             myReader.ReadLine()
             intArraySize = intArraySize + 1
-        Loop While myReader.Peek <> -1
+        Loop
         myReader.Close()
         ReDim FileArray(intArraySize - 1)
         myReader = New IO.StreamReader(strPath)
-        Do
+        Do While myReader.Peek <> -1
             ' Only tabs and spaces are trimmed here.
             FileArray(intCount) = myReader.ReadLine().Trim(vbTab, " ")
             intCount += 1
-        Loop While myReader.Peek <> -1
+        Loop
         myReader.Close()
         myReader = Nothing
 

@@ -73,7 +73,8 @@ Public Class Hierarchy
         '=== get number of levels and labels ==
         strLine = FileArray(0)
         ' This loop runs at least once, so the header always yields at least one level. Words
-        ' split on tab, space or comma.
+        ' split on tab, space or comma. The count starts again from 0 on every load.
+        NLevels = 0
         Do
             NLevels = NLevels + 1
             Strings.Strings_GetNextString(strLine, strWord, "TAB", "SPACE", "COMMA", "", "", "")
@@ -102,10 +103,10 @@ Public Class Hierarchy
         For PopNumberHierarchy = 0 To NSamples - 1
             strWord = RawData(0, PopNumberHierarchy)
             ' File row order may differ from PopIDs order. Level-0 taxa are stored by PopIDs
-            ' position, which must be below NSamples.
+            ' position, which must be below NSamples, and each sample may be listed only once.
             PopNumberAllele = Array.IndexOf(PopIDs, strWord)
-            If PopNumberAllele = -1 Then
-                MsgBox("Sample name '" & strWord & "' found in file that doesn't match data file that is open.")
+            If PopNumberAllele = -1 OrElse PopNumberAllele >= NSamples OrElse TaxaIDs(0, PopNumberAllele) IsNot Nothing Then
+                MsgBox("Sample name '" & strWord & "' found in file that doesn't match data file that is open, or is listed twice.")
                 OpenHierarchyFile = False
                 Exit Function
             End If
@@ -169,7 +170,7 @@ Public Class Hierarchy
             Next
         Next
         '=== Build containers array for all taxa at levels other than 0 ==
-        For j = 1 To NLevels - 2 'performing aggregation: for all taxa at levels other than 0 --> lowest level
+        For j = 1 To NLevels - 1 'performing aggregation: for all taxa at levels other than 0 --> lowest level
             For Temp = 0 To NTaxaInLevel(j)
                 For k = 0 To NSamples - 1
                     If Containers(0, k, j) = Temp Then

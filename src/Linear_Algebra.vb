@@ -137,6 +137,11 @@ EndOfSub:
             'Reduce the left side to the identity matrix 
             'Obtain "1" in upper left corner of the submatrix by dividing all values by first value of Temp(k,k) 
             a = Temp(k, k)
+            ' A zero pivot after pivoting means the matrix is singular; Nothing is returned.
+            If a = 0 Then
+                MsgBox("error: matrix is singular")
+                Exit Function
+            End If
             For m = k To Size * 2 - 1
                 Temp(k, m) /= a
             Next

@@ -80,9 +80,10 @@ Public Module RandomNumbers
     Public Sub RandomizeArray(ByRef integers() As Int32)
         Dim i, j As Int32
         Dim c As Int32 = UBound(integers)
-        ' Shuffles in place. An empty array gives c = -1 and no swaps.
+        ' Shuffles in place, each position swapping with one at or after it, so every order is
+        ' equally likely. An empty array gives c = -1 and no swaps.
         For i = 0 To c
-            j = RandomInteger(0, c)
+            j = RandomInteger(i, c)
             SwapIntegers(integers(i), integers(j))
         Next i
     End Sub
@@ -92,7 +93,7 @@ Public Module RandomNumbers
         Dim i, j As Int32
         Dim c As Int32 = UBound(doubles)
         For i = 0 To c
-            j = RandomInteger(0, c)
+            j = RandomInteger(i, c)
             SwapDoubles(doubles(i), doubles(j))
         Next i
     End Sub

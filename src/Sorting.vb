@@ -276,9 +276,9 @@ Public Module Sorting
     Public Function Max3(ByVal x1 As Double, ByVal x2 As Double, ByVal x3 As Double) As Double
         'DESCRIPTION: Returns the maximum of three values
 
-        If x1 = x2 Then Return -1
-        If x1 = x3 Then Return -1
-        If x2 = x3 Then Return -1
+        If x1 = x2 Then Return Maximum(x1, x3)
+        If x1 = x3 Then Return Maximum(x1, x2)
+        If x2 = x3 Then Return Maximum(x1, x2)
         If x1 > x2 Then
             If x1 > x3 Then
                 Return x1

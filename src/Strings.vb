@@ -482,12 +482,12 @@ Public Module Strings
 
         'Find the first occurrence of str1
         Dim tagStart As Integer = strToSearch.IndexOf(str1)
-        'Now find the next occurrence of str2
-        Dim tagEnd As Integer = strToSearch.IndexOf(str2, tagStart + 1)
+        'Now find the next occurrence of str2, after the end of str1
+        Dim tagEnd As Integer = If(tagStart = -1, -1, strToSearch.IndexOf(str2, tagStart + Len(str1)))
 
         'If either is not found, then there isn't a string between
         If tagStart = -1 Then Return ""
-        ' tagEnd is searched from one past the start of str1. With "<title>Hi</title>", tagStart
+        ' tagEnd is searched from the end of str1. With "<title>Hi</title>", tagStart
         ' is 0 and tagEnd is 9. Excluding both tags returns Substring(7, 2) = "Hi"; including both
         ' returns Substring(0, 17).
         If tagEnd = -1 Then Return ""

@@ -57,6 +57,8 @@ Public Class UnrootedTree
 
         NSamples = IDs.Length
         mNSamples = NSamples
+        ' A tree made from earlier data no longer fits.
+        blnTreeMade = False
         ReDim mDObs(NSamples - 1, NSamples - 1)
 
         ReDim mSampleIDs(NSamples - 1)
@@ -76,6 +78,7 @@ Public Class UnrootedTree
     ''' unchanged.
     ''' </summary>
     Public Sub ReadExampleDataSwofford()
+        blnTreeMade = False
         ReDim mSampleIDs(4)
         ReDim mDObs(4, 4)
         mNSamples = 5
@@ -868,6 +871,7 @@ Public Class UnrootedTree
         If DistanceMatrixObject.ReadMatrixFromTextFile(strPath) Then
 
             mTitle = DistanceMatrixObject.Title
+            blnTreeMade = False
 
             mNSamples = DistanceMatrixObject.NPops
             ReDim mSampleIDs(mNSamples - 1)

@@ -22,6 +22,8 @@ Public Class AlleleCountsTests
         Assert.Equal(3.2 / 6, h, 6)
         Dim ds = a.Ds()
         Assert.Equal(ds(0, 1), ds(1, 0))
+        ' Unbiased homozygosities (n sum p^2 - 1) / (n - 1): 0.4, 0.4 and 0.5 in North, 0.5 in s1.
+        Assert.Equal(-Math.Log(0.625 / 3 / Math.Sqrt(1.3 / 3 * 0.5)), ds(0, 1), 6)
         Assert.Equal(ds(0, 1) / (h / (1 - h)), a.Ds_Dornelor()(0, 1), 6)
         Dim theta = a.ThetaWC()
         Assert.InRange(theta, 0.0, 1.0)
@@ -82,8 +84,11 @@ Public Class AlleleCountsTests
 
     <Fact>
     Public Sub SpamBaselineKeepsItsLastLine()
-        Dim a As New AlleleCountsInSamples
+        Dim a = FromGenepop()
+        Assert.False(a.DataMissing(0, 2))
         Assert.True(a.OpenSPAMBaseline(OneBaseline()))
+        Assert.Equal(New Integer(,) {{1, 2, 3}, {1, 2, 3}}, a.AlleleIDs)
+        Assert.Equal(New Boolean(,) {{False, False}}, a.DataMissing)
         Assert.Equal(New String() {"L1", "L2"}, a.LocusIDs)
         Assert.Equal(New String() {"North"}, a.PopIDs)
         Assert.Equal(6, a.SampleSizes(0, 1))

@@ -81,12 +81,27 @@ Public Class CoalescentTests
     End Sub
 
     <Fact>
+    Public Sub ManyAllelesAndASmallerSecondRun()
+        ' With 600 genes and a very high rate every gene carries its own allele.
+        Dim big As New CMigrationHistory
+        big.MakeMigEvoHist_IslandModel(1, 300, 2, 100, 0.1, 1000000.0, "IAM")
+        Dim small As New CMigrationHistory
+        small.MakeMigEvoHist_IslandModel(1, 6, 2, 100, 0.1, 0.001, "IAM")
+        Dim g As New CGenotypesCoalescent
+        g.SimulateMigrationData(big)
+        Assert.Equal(600, g.MaxNAlleles)
+        g.SimulateMigrationData(small)
+        Assert.Equal(3, g.MaxNIndsPerPop)
+        Assert.InRange(g.MaxNAlleles, 1, 12)
+    End Sub
+
+    <Fact>
     Public Sub TheOddGeneOfASampleGoesToNoOtherSample()
         ' Samples apart for long share no allele, unless a gene crosses over.
         Dim iso As New CIsolationHistory
         iso.MakeIsoHist_PerfectBifurcatingTree(2, 100, 5, 9, "IAM", 0.0001, 100000)
         Dim mig As New CMigrationHistory
-        mig.MakeMigEvoHist_IslandModel(5, 9, 2, 100, 0.000001, 0.0001, "IAM")
+        mig.MakeMigEvoHist_IslandModel(5, 9, 2, 100, 0.000000001, 0.0001, "IAM")
         Dim split As New CGenotypesInSamples, islands As New CGenotypesInSamples
         Assert.True(split.SimulateCoalescentData_Isolation(iso))
         Assert.True(islands.SimulateCoalescentData_Migration(mig))

@@ -50,6 +50,9 @@ Public Class DistanceTreeTests
         t.UseDataFromArrays(New String() {"a", "b", "c"}, New Double(,) {{0, 2, 6}, {2, 0, 6}, {6, 6, 0}})
         t.MakeTreeUPGMA()
         Assert.Equal(1.0, t.ProportionVariationExplained(), 9)
+        ' A tree of earlier data does not stand for new data until one is made.
+        t.UseDataFromArrays(New String() {"a", "b", "c", "d"}, Additive)
+        Assert.Throws(Of Exception)(Function() t.ObsVsFittedDistances_ToString())
         Dim s As New UnrootedTree
         s.ReadExampleDataSwofford()
         Assert.Equal(10, s.NComparisons)

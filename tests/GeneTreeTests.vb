@@ -100,6 +100,10 @@ Public Class GeneTreeTests
             Assert.Equal(New Integer() {0, 1, 2}, t.GeneticIDs.Take(3).OrderBy(Function(x) x))
             Assert.Equal(New Integer() {10, 11, 12}, t.GeneticIDs.Skip(3).Take(3).OrderBy(Function(x) x))
             Assert.Equal(99, t.GeneticIDs(6))
+            t.GeneticIDs = New Integer() {0, 1, 2, 10, 11, 12, 99, 99, 99, 99, 99}
+            t.RandomizeGeneticIDs(New Integer() {4, 2})
+            Assert.Equal(New Integer() {0, 1, 2, 10}, t.GeneticIDs.Take(4).OrderBy(Function(x) x))
+            Assert.Equal(New Integer() {11, 12}, t.GeneticIDs.Skip(4).Take(2).OrderBy(Function(x) x))
         Next
     End Sub
 End Class

@@ -31,6 +31,21 @@ Public Class GenepopTests
     End Sub
 
     <Fact>
+    Public Sub ASecondReadStartsAfreshAndAnUnscoredLocusGivesNoAllele()
+        Dim g As New CGENEPOPGenotypes
+        Assert.True(g.ReadGENEPOPFile(TwoSampleGenepop()))
+        g.GenotypesToString()
+        g.AlleleCountsToString()
+        Assert.Equal(3, g.LocusIDsPadded.Length)
+        Assert.True(g.ReadGENEPOPFile(WriteTemp("Title", "Loc1", "Loc2", "POP", "a1, 0101 0000", "a2, 0102 0000")))
+        Assert.Equal(New Integer() {1, 2, 2}, {g.NPops, g.MaxNIndsPerPop, g.MaxNAlleles})
+        Assert.Equal(New String() {"Loc1", "Loc2"}, g.LocusIDsPadded)
+        Assert.StartsWith("a1" & vbCrLf & "a1" & vbTab, g.GenotypesToString())
+        Assert.Contains("Loc1", g.AlleleCountsToString())
+        Assert.Equal(-1, g.RandomlySelectedAllele(0, 1))
+    End Sub
+
+    <Fact>
     Public Sub MultiSampleTextTables()
         Dim s As New CGenotypesInSamples
         Assert.True(s.ReadGENEPOPFile(TwoSampleGenepop()))

@@ -48,6 +48,22 @@ Public Class HelperModuleTests
     End Sub
 
     <Fact>
+    Public Sub ShufflesMakeEveryOrderEquallyLikely()
+        Const n As Integer = 60000
+        Dim orders As New Dictionary(Of String, Integer)
+        For i = 1 To n
+            Dim a = {0, 1, 2}
+            RandomizeArray(a)
+            Dim key = String.Join("", a)
+            orders(key) = If(orders.ContainsKey(key), orders(key), 0) + 1
+        Next
+        Assert.Equal(6, orders.Count)
+        For Each c In orders.Values
+            Assert.InRange(c / n, 0.157, 0.177)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub SortingAndCombinations()
         Dim items = {10, 20, 30}
         Dim keys = {3, 1, 2}
@@ -56,6 +72,7 @@ Public Class HelperModuleTests
         Assert.Equal(New Integer() {1, 0, 2}, HeapSortIndex(New Double() {0.5, 0.1, 0.9}, False))
         Assert.Equal(New Integer() {2, 0, 1}, HeapSortIndex(New Integer() {5, 1, 9}, True))
         Assert.Equal(9.0, Max3(1, 9, 3))
+        Assert.Equal({5.0, 5.0, 5.0}, {Max3(5, 5, 3), Max3(5, 3, 5), Max3(3, 5, 5)})
         Dim a = 1, b = 2
         SwapIntegers(a, b)
         Assert.Equal({2, 1}, {a, b})
@@ -114,6 +131,7 @@ Public Class HelperModuleTests
 
         Assert.Equal(New Integer() {3, 1, 2}, IntegersInArray(New Integer() {3, 1, 3, 2}))
         Assert.Equal(2, Arrays_IndexOfStringBeginningWithString(New String() {"x", "ab", "abc"}, "abc"))
+        Assert.Equal(1, Arrays_IndexOfStringBeginningWithString(New String() {"x", "abc"}, " ab "))
         Assert.Equal("ID=7", Arrays_StringFromArrayBeginningWith(New String() {"ID=0", "ID=7"}, "ID="))
         Dim list = {"a", "b", "c"}
         RemoveStringFromArray(list, 1)
@@ -131,6 +149,9 @@ Public Class HelperModuleTests
         Dim text As String = ""
         Assert.True(Files_GetTextOfFile(path, text))
         Assert.StartsWith("one", text)
+        Files_MakeTextFile(path)
+        Assert.True(Files_ReadArrayFromFilePath(path, lines))
+        Assert.Empty(lines)
         ' Under Mono XDG_DESKTOP_DIR names the desktop, so the log goes to a folder of the test's.
         Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", System.IO.Path.Combine(System.IO.Path.GetTempPath(), "desktop"))
         Dim log = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Desktop), "log.txt")

@@ -8,7 +8,9 @@ Public Class HierarchyTests
         Dim a As New AlleleCountsInSamples
         Assert.True(a.OpenGENEPOPFile(TwoSampleGenepop()))
         Dim h As New Hierarchy
-        Assert.True(h.OpenHierarchyFile(a.PopIDs, WriteTemp("Sample Region Country", "s1 Inland Norway", "North Coast Norway")))
+        Dim file = WriteTemp("Sample Region Country", "s1 Inland Norway", "North Coast Norway")
+        Assert.True(h.OpenHierarchyFile(a.PopIDs, file))
+        Assert.True(h.OpenHierarchyFile(a.PopIDs, file))
         Assert.Equal(3, h.NLevels)
         Assert.Equal("Norway" & vbCrLf & "   Coast" & vbCrLf & "      North" & vbCrLf & "   Inland" & vbCrLf & "      s1", h.HierarchyToString())
         Assert.Equal("   Coast" & vbCrLf & "      North" & vbCrLf, h.TaxonString(1, 1))

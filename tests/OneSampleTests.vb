@@ -33,6 +33,19 @@ Public Class OneSampleTests
     End Sub
 
     <Fact>
+    Public Sub ASimulationOrReadReplacesTheOldData()
+        Dim one = OneSample()
+        Assert.Equal(0.5, one.AlleleFrequencies(0, 0))
+        one.SimulateGenotypes_Families(2, 4, 3, 3)
+        Assert.Equal(3, one.AlleleFrequencies.GetLength(0))
+        Assert.Contains("Locus3", one.HexpToString())
+        Assert.Equal(3, one.AlleleIDs(2, 2))
+        Assert.True(one.ReadGENEPOPFile(WriteTemp("t", "X", "POP", "i1, 0303", "i2, 0305")))
+        Assert.Equal(0.75, one.AlleleFrequencies(0, 0))
+        Assert.Equal(5, one.AlleleIDs(0, 1))
+    End Sub
+
+    <Fact>
     Public Sub CountAllelesSkipsMissingAlleles()
         Dim one = OneSample()
         one.CountAlleles()

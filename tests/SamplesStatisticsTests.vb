@@ -13,8 +13,8 @@ Public Class SamplesStatisticsTests
         Assert.Equal(0.55, s.HexpLocusAvg()(0), 6)
         Assert.Equal(3.2 / 6, s.HexpGlobal(), 6)
         Assert.Contains("0.60", s.HexpToString())
-        ' Nei's distance from the sample-size corrected homozygosities worked by hand.
-        Dim Jx = (0.6 + 0.6 + 0.625 * 4 / 3) / 3, Jy = 0.625 * 4 / 3, Jxy = (0.125 + 0.125 + 0.375) / 3
+        ' Nei's distance from the unbiased homozygosities (n sum p^2 - 1) / (n - 1) worked by hand.
+        Dim Jx = (0.4 + 0.4 + 0.5) / 3, Jy = 0.5, Jxy = (0.125 + 0.125 + 0.375) / 3
         Assert.Equal(-Math.Log(Jxy / Math.Sqrt(Jx * Jy)), s.Ds()(0, 1), 6)
         Dim theta = s.ThetaWCPairwise()
         Assert.Equal(theta(0, 1), theta(1, 0))
@@ -23,6 +23,19 @@ Public Class SamplesStatisticsTests
         Dim ru = s.ThetaWCPairwise_RandomUnion()
         Assert.InRange(ru(0, 1), 0.0, 1.0)
         Assert.Contains("0.600", s.PopLocusTableToString(s.Hexp, False, "0.000", vbTab))
+    End Sub
+
+    <Fact>
+    Public Sub ANewReadOrSimulationReplacesTheCachedStatistics()
+        Dim s As New CGenotypesInSamples
+        Assert.True(s.ReadGENEPOPFile(TwoSampleGenepop()))
+        Assert.Equal(0.6, s.Hexp(0, 0), 6)
+        Assert.True(s.ReadGENEPOPFile(WriteTemp("t", "A", "POP", "a, 0101", "b, 0101", "POP", "c, 0102", "d, 0202")))
+        Assert.Equal(0.0, s.Hexp(0, 0))
+        Dim h As New CMigrationHistory
+        h.MakeMigEvoHist_IslandModel(4, 6, 3, 100, 0.1, 0.001, "IAM")
+        Assert.True(s.SimulateCoalescentData_Migration(h))
+        Assert.Equal(New Integer() {3, 4}, {s.Hexp.GetLength(0), s.Hexp.GetLength(1)})
     End Sub
 
     <Fact>
