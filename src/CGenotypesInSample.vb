@@ -182,7 +182,7 @@ skip:
     Public Sub SimulateGenotypes_Families(ByVal NFamilies As Integer, ByVal FamilySize As Integer, ByVal Nl As Integer, ByVal Na As Integer)
         Dim locus As Integer
         Dim i As Integer
-        Dim OffspringIsFemale, OffspringIsMale As Integer
+        Dim AlleleFromMother, AlleleFromFather As Integer
         Dim PopSize As Integer
         Dim c, NOffspring As Integer
         Dim FamNo As Integer
@@ -191,24 +191,24 @@ skip:
         ReDim Genotypes(NFamilies * FamilySize - 1, Nl - 1, 1)
         Dim Alleles() As Double
         Dim Allele1, Allele2, Allele3, Allele4 As Integer
-        Dim NFemales As Integer
+        Dim Family As Integer
 
         NOffspring = FamilySize - 2 'do not include the parents
         PopSize = FamilySize * NFamilies
 
         ReDim AlleleFrequenciesParametric(Nl - 1, Na - 1)
         ReDim SampleIDs(PopSize - 1)
-        For NFemales = 0 To NFamilies - 1
-            FamNo = NFemales * FamilySize
+        For Family = 0 To NFamilies - 1
+            FamNo = Family * FamilySize
             Sex1 = FamNo
             Sex2 = Sex1 + 1
-            SampleIDs(Sex1) = "F" & NFemales + 1
-            SampleIDs(Sex2) = "M" & NFemales + 1
+            SampleIDs(Sex1) = "F" & Family + 1
+            SampleIDs(Sex2) = "M" & Family + 1
             For c = 1 To NOffspring
                 i = Sex2 + c
-                SampleIDs(i) = NFemales + 1 & "." & c
+                SampleIDs(i) = Family + 1 & "." & c
             Next c
-        Next NFemales
+        Next Family
 
         For locus = 0 To Nl - 1
             ' Each locus gets its own broken-stick frequencies, and parents draw alleles from them
@@ -218,8 +218,8 @@ skip:
                 AlleleFrequenciesParametric(locus, i) = Alleles(i)
             Next i
 
-            For NFemales = 0 To NFamilies - 1
-                FamNo = NFemales * FamilySize
+            For Family = 0 To NFamilies - 1
+                FamNo = Family * FamilySize
                 Sex1 = FamNo
                 Sex2 = Sex1 + 1
 
@@ -241,22 +241,22 @@ skip:
                     ' parent's, each picked with probability 0.5.
                     i = Sex2 + c
                     If RandomDouble() < 0.5 Then
-                        OffspringIsFemale = Allele1
+                        AlleleFromMother = Allele1
                     Else
-                        OffspringIsFemale = Allele2
+                        AlleleFromMother = Allele2
                     End If
 
                     If RandomDouble() < 0.5 Then
-                        OffspringIsMale = Allele3
+                        AlleleFromFather = Allele3
                     Else
-                        OffspringIsMale = Allele4
+                        AlleleFromFather = Allele4
                     End If
 
-                    Genotypes(i, locus, 0) = OffspringIsFemale
-                    Genotypes(i, locus, 1) = OffspringIsMale
+                    Genotypes(i, locus, 0) = AlleleFromMother
+                    Genotypes(i, locus, 1) = AlleleFromFather
 
                 Next c
-            Next NFemales
+            Next Family
         Next locus
 
         ' NAlleles is set to Na even if some alleles were never drawn.
@@ -938,7 +938,7 @@ skiplabel2:
     Public Function Hobs_Inds() As Single()
         'ho as count of heterozygotes, averaged over loci
         Dim a, b As Integer
-        Dim LocusIDs(NInds - 1) As Single
+        Dim HobsByInd(NInds - 1) As Single
         Dim Count As Integer
         For a = 0 To NInds - 1
             Count = 0
@@ -948,9 +948,9 @@ skiplabel2:
                     Count = Count + 1
                 End If
             Next b
-            LocusIDs(a) = Count / NLoci
+            HobsByInd(a) = Count / NLoci
         Next a
-        Return LocusIDs
+        Return HobsByInd
     End Function
 
     ''' <summary>
@@ -961,7 +961,7 @@ skiplabel2:
         'ho as count of heterozygotes, averaged over loci
         Dim a As Integer
         Dim b As Integer
-        Dim LocusIDs(NLoci - 1) As Double
+        Dim HobsByLocus(NLoci - 1) As Double
         Dim Allele1, Allele2 As Integer
         ' This local NInds shadows the NInds property and counts the scored individuals at one
         ' locus. Me.NInds is the sample size.
@@ -981,10 +981,10 @@ skiplabel2:
                 End If
             Next b
             If NInds > 0 Then
-                LocusIDs(a) = Count / NInds
+                HobsByLocus(a) = Count / NInds
             End If
         Next a
-        Return LocusIDs
+        Return HobsByLocus
     End Function
 
     Public Function Hexp() As Double()
@@ -1291,7 +1291,7 @@ skiplabel2:
                 Dim c, d As Integer
                 For c = 0 To NLoci - 1
                     For d = 0 To NAlleles(c) - 1
-                        IDs(c, d) = CInt(CStr(d + 1))
+                        IDs(c, d) = d + 1
                     Next d
                 Next c
                 mAlleleIDs = IDs
@@ -1307,19 +1307,6 @@ skiplabel2:
     ''' Keeps sample IDs, locus IDs, ID, mNInds and mNLoci, so NInds still reports the old count.
     ''' </summary>
     Public Sub ClearGenotypes()
-        Dim IDs(0, 0, 0) As Integer
-
-        Genotypes = IDs
-        ReDim mNAlleles(0)
-        ReDim mSampleSizes(0)
-        ReDim mAlleleFrequencies(0, 0)
-        ReDim mAlleleCounts(0, 0)
-        Genotypes = Nothing
-        mNAlleles = Nothing
-        mSampleSizes = Nothing
-        mAlleleFrequencies = Nothing
-        mAlleleCounts = Nothing
-
         Genotypes = Nothing
         mNAlleles = Nothing
         mSampleSizes = Nothing
@@ -1334,13 +1321,6 @@ skiplabel2:
     ''' data. mGenotypeCounts and the allele and locus IDs are cleared too.
     ''' </summary>
     Public Sub ClearData()
-        Dim IDs(0, 0, 0) As Integer
-
-        Genotypes = IDs
-        ReDim mNAlleles(0)
-        ReDim mSampleSizes(0)
-        ReDim mAlleleFrequencies(0, 0)
-        ReDim mAlleleCounts(0, 0)
         ReDim SampleIDs(0)
         Me.ID = ""
         Me.mNInds = 0

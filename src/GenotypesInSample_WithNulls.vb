@@ -72,14 +72,14 @@ Public Class GenotypesInSample_WithNulls
     Dim NumberMissing As Integer
     Dim i, j, l As Integer
     Dim run As Integer
-    Dim k As Double
-    Dim LogL As Double
-    Dim OldLogL As Double
+    Dim BestBeta As Double
+    Dim BestLogL As Double
+    Dim RunLogL As Double
     Dim status As Boolean
 
-    Dim SpF(), SpFvalue(), SpFn As Double 'sample population frequencies
+    Dim SpF(), BestSpF(), SpFn As Double 'sample population frequencies
 
-    Dim Beta, SpBeta As Double 'Beta - probability as defined by Dempster et al. 1977
+    Dim Beta, BestNullFrequency As Double 'Beta - probability as defined by Dempster et al. 1977
     Dim nmm As Integer 'randomly mating individuals with missing genotypes
     Dim dn As Double 'temporary storage for likelihood difference between iterations
 
@@ -98,7 +98,7 @@ Public Class GenotypesInSample_WithNulls
         ' The EM routine takes the number of alleles from SpF's length, so SpF must be sized
         ' before each call.
         ReDim SpF(Ncomponents - 1)
-        ReDim SpFvalue(Ncomponents - 1)
+        ReDim BestSpF(Ncomponents - 1)
 
         ReDim counts(Ncomponents - 1, Ncomponents - 1)
         For i = 0 To Ncomponents - 1
@@ -117,26 +117,26 @@ Public Class GenotypesInSample_WithNulls
           Next
         Next
 
-        ' SpBeta starts at -1 as a marker. If no run is kept, it stays -1 and error 9999 is raised
-        ' after the loop.
-        LogL = -999999
-        SpBeta = -1
+        ' BestNullFrequency starts at -1 as a marker. If no run is kept, it stays -1 and error 9999
+        ' is raised after the loop.
+        BestLogL = -999999
+        BestNullFrequency = -1
         For run = 0 To NumberOfUnsuccessfullRunsAllowed - 1
 
           EstimateNullAlleleFrequencyForLocus_EM(counts, NumberMissing, SpF, SpFn, Beta)
-          OldLogL = LogLikelihoodAlleleFrequencies(counts, NumberMissing, SpF, SpFn, Beta)
+          RunLogL = LogLikelihoodAlleleFrequencies(counts, NumberMissing, SpF, SpFn, Beta)
 
-          If OldLogL <> 0 Then
-            If OldLogL > LogL Then 'I choose max likelihood 
-              LogL = OldLogL
+          If RunLogL <> 0 Then
+            If RunLogL > BestLogL Then 'I choose max likelihood 
+              BestLogL = RunLogL
 
-              SpBeta = SpFn
-              k = Beta
+              BestNullFrequency = SpFn
+              BestBeta = Beta
 
 
               ' Copied value by value because the next run overwrites SpF.
               For Allele = 0 To Ncomponents - 1
-                SpFvalue(Allele) = SpF(Allele)
+                BestSpF(Allele) = SpF(Allele)
               Next Allele
 
             End If
@@ -145,13 +145,12 @@ Public Class GenotypesInSample_WithNulls
         Next
 
         For Allele = 0 To NAlleles(j) - 1
-          AlleleFrequenciesNullAdjusted(j, Allele) = SpFvalue(Allele)
+          AlleleFrequenciesNullAdjusted(j, Allele) = BestSpF(Allele)
         Next
 
-        ' SpBeta holds the null frequency SpFn of the best run, and k holds its beta.
-        NullFrequency(j) = SpBeta
-        If NullFrequency(j) = CDbl(-1) Then Err.Raise(9999)
-        BetaEstimated(j) = k
+        NullFrequency(j) = BestNullFrequency
+        If NullFrequency(j) = -1 Then Err.Raise(9999)
+        BetaEstimated(j) = BestBeta
       End If
     Next
     Return NullFrequency
@@ -222,10 +221,6 @@ Public Class GenotypesInSample_WithNulls
     ReDim p(numberOfComponents - 1)
     ReDim Newp(numberOfComponents - 1)
 
-    ' Denominators use all NInds individuals, missing ones included, since they carry allele
-    ' copies too.
-    Dim ind = NInds
-
     'calculate initial p's
     Dim DrawP() As Double = BrokenStickNumbers(numberOfComponents + 1) 'draw F's
 
@@ -261,7 +256,9 @@ Public Class GenotypesInSample_WithNulls
         ' carry 2·p(i) expected copies of allele i each.
         Newp(i) += (2 * nmm) * beta / (beta + pn ^ 2 - beta * pn ^ 2) * a 'add a fraction of individuals with missing genotypes that are homozygotes
         'calculated from Hardy-Weinberg rule
-        Newp(i) = Newp(i) / (2 * ind)
+        ' Denominators use all NInds individuals, missing ones included, since they carry allele
+        ' copies too.
+        Newp(i) = Newp(i) / (2 * NInds)
       Next i
 
       'calculate new pn
@@ -279,9 +276,9 @@ Public Class GenotypesInSample_WithNulls
       Newpn += (2 * nmm) * ((1 - beta) * pn ^ 2 + beta * pn) / (beta + pn ^ 2 - beta * pn ^ 2) 'add fraction of individuals with missing 
       'genotype, which are null homozygotes
       'calculated from Hardy-Weinberg rule
-      Newpn = Newpn / (2 * ind)
+      Newpn = Newpn / (2 * NInds)
       ' Expected fraction of all individuals missing for a reason other than null homozygosity.
-      Newbeta = (nmm / ind) * beta / (beta + pn ^ 2 - beta * pn ^ 2)
+      Newbeta = (nmm / NInds) * beta / (beta + pn ^ 2 - beta * pn ^ 2)
 
       ' All new values are computed from the old p, pn and beta before any update here. The loop
       ' has no iteration limit and stops once the summed absolute change is at most 1e-8.
@@ -330,15 +327,13 @@ Public Class GenotypesInSample_WithNulls
         If Counts(i, ic) > 0 Then
           If i = ic Then
             a = (1 - beta) * p(i) ^ 2 + (1 - beta) * 2 * p(i) * pn 'homozygots
-            status = (a = 0) And (Counts(i, ic) > 0)
-            If status Then Err.Raise(9999)
+            If (a = 0) And (Counts(i, ic) > 0) Then Err.Raise(9999)
             l = l + Counts(i, ic) * Math.Log(a)
 
           End If
           If i <> ic Then
             b = (1 - beta) * 2 * p(i) * p(ic) 'heterozygous   
-            status = (b = 0) And (Counts(i, ic) > 0)
-            If status Then Err.Raise(9999)
+            If (b = 0) And (Counts(i, ic) > 0) Then Err.Raise(9999)
             l = l + Counts(i, ic) * Math.Log(b)
           End If
         End If
@@ -348,16 +343,14 @@ Public Class GenotypesInSample_WithNulls
 
     'add the part with which counts the individuals with missing data
     a = ((1 - beta) * (pn ^ 2) + beta)
-    status = (a = 0) And (nmm > 0)
-    If status Then
+    If (a = 0) And (nmm > 0) Then
       Err.Raise(9999)
 
     End If
     l = l + nmm * Math.Log(a)
 
 
-    status = (System.Double.IsNaN(l))
-    If status Then
+    If System.Double.IsNaN(l) Then
       Err.Raise(9999)
 
     End If
@@ -372,7 +365,7 @@ Public Class GenotypesInSample_WithNulls
 
   Public Sub SimulateGenotypesFromBrokenStickAlleleFrequenices_WithNullAllele(ByVal mmNInds As Integer, ByVal mmNLoci As Integer, ByVal mmNAlleles As Integer, ByVal MissingDataRate As Double)
     Dim FirstAllele As Integer
-    Dim mDropAllele As Integer
+    Dim NullAllele As Integer
     Dim SecondAllele As Integer
     Dim c As Integer
     Dim i, j, a As Integer
@@ -389,7 +382,7 @@ Public Class GenotypesInSample_WithNulls
     ReDim NullFrequencyParametric(NLoci - 1)
     ReDim BetaParametric(NLoci - 1)
 
-    mDropAllele = mmNAlleles - 1
+    NullAllele = mmNAlleles - 1
 
     For j = 0 To mmNLoci - 1
       c = 0
@@ -417,10 +410,10 @@ Public Class GenotypesInSample_WithNulls
 
         If Not FirstAllele = -1 Then
 
-          If FirstAllele = mDropAllele Then
+          If FirstAllele = NullAllele Then
             NullFrequencyParametric(j) += 1
           End If
-          If Not FirstAllele = mDropAllele Then
+          If Not FirstAllele = NullAllele Then
             AlleleFrequenciesParametric(j, FirstAllele) += 1
           End If
           c += 1
@@ -429,10 +422,10 @@ Public Class GenotypesInSample_WithNulls
 
         If Not SecondAllele = -1 Then
 
-          If SecondAllele = mDropAllele Then
+          If SecondAllele = NullAllele Then
             NullFrequencyParametric(j) += 1
           End If
-          If Not SecondAllele = mDropAllele Then
+          If Not SecondAllele = NullAllele Then
             AlleleFrequenciesParametric(j, SecondAllele) += 1
           End If
 
@@ -458,14 +451,14 @@ Public Class GenotypesInSample_WithNulls
           'do nothing
           Continue For
         End If
-        If FirstAllele = mDropAllele And SecondAllele = mDropAllele Then
+        If FirstAllele = NullAllele And SecondAllele = NullAllele Then
           Genotypes(i, j, 0) = -1
           Genotypes(i, j, 1) = -1
         Else
-          If FirstAllele = mDropAllele Then
+          If FirstAllele = NullAllele Then
             Genotypes(i, j, 0) = SecondAllele
           End If
-          If SecondAllele = mDropAllele Then
+          If SecondAllele = NullAllele Then
             Genotypes(i, j, 1) = FirstAllele
           End If
         End If

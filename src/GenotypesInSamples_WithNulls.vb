@@ -32,7 +32,7 @@ Public Class GenotypesInSamples_WithNulls
         Dim Count(,), NullCount, NAllelesAtLocus As Integer
         Dim p(), pp() As Double, pn As Double
         Dim BestLogLikelihood, LogLikelihood, BestPn As Double
-        Dim BetaTemp As Object, BestBeta As Double
+        Dim BetaTemp As Double, BestBeta As Double
         Dim i, Pop, k As Integer
         Dim NumIterations As Integer
 
@@ -80,7 +80,7 @@ Public Class GenotypesInSamples_WithNulls
                     BestPn = -1
                     For k = 0 To NumIterations - 1
                         Call EstimateNullAlleleFrequencyForPopLocus_EM(NIndsPerPop(Pop), Count, NullCount, p, pn, BetaTemp)
-                        LogLikelihood = LogLikelihoodAlleleFrequencies(Count, NullCount, p, pn, CDbl(BetaTemp))
+                        LogLikelihood = LogLikelihoodAlleleFrequencies(Count, NullCount, p, pn, BetaTemp)
                         ' A run scoring exactly 0 is skipped, as with no counts and no missing
                         ' individuals. If every run is skipped or scores below -999999, BestPn
                         ' stays -1 and error 9999 is raised below.
@@ -188,7 +188,7 @@ Public Class GenotypesInSamples_WithNulls
         'beta = theta(1+m*Ne*theta)/(1 + m*Ne*theta + beta*m*Ne*theta)
         'beta = ((Ne*theta)*(1+m*Ne*theta))/(1 + m*Ne*theta)^2
         Dim i As Integer = p.Length
-        Dim a, b, c, Locus As Integer
+        Dim a, b, c, HeterozygoteCount As Integer
         Dim s, Improvement As Double
         ReDim p(i - 1)
         Dim n() As Double
@@ -216,9 +216,9 @@ Public Class GenotypesInSamples_WithNulls
                 End If
                 For b = 0 To i - 1
                     If a <> b Then
-                        If a < b Then Locus = Counts(a, b)
-                        If b < a Then Locus = Counts(b, a)
-                        n(a) = n(a) + Locus
+                        If a < b Then HeterozygoteCount = Counts(a, b)
+                        If b < a Then HeterozygoteCount = Counts(b, a)
+                        n(a) = n(a) + HeterozygoteCount
                     End If
                 Next b
                 ' The denominator is (1 - beta)·pn² + beta, the probability of a missing
