@@ -565,19 +565,19 @@ Public Class CGenotypesInSamples
 
     Public Function HexpGlobal() As Double
         Dim HexpGlobalAvg As Double
-        Dim aBigNumber As Integer
+        Dim n As Integer
         Dim i, j As Integer
         For i = 0 To mNPops - 1
             For j = 0 To mNLoci - 1
                 ' The mean is taken over all population and locus cells with data, not as a mean
                 ' of the per-population means.
                 If mSampleSizes(i, j) > 0 Then
-                    aBigNumber += 1
+                    n += 1
                     HexpGlobalAvg += Me.Hexp(i, j)
                 End If
             Next
         Next
-        HexpGlobalAvg = HexpGlobalAvg / aBigNumber
+        HexpGlobalAvg = HexpGlobalAvg / n
         Return HexpGlobalAvg
     End Function
 
@@ -587,49 +587,49 @@ Public Class CGenotypesInSamples
         Dim D(mNPops - 1, mNPops - 1) As Double
         Dim i, j As Integer
         'Single Locus
-        Dim SLHexpI, SLHexpJ As Double
-        Dim WL_Hexp_I As Double
-        Dim WL_Hexp_J As Double
-        Dim WL_HxyIJ As Double
-        Dim SL_HxyIJ As Double
+        Dim SL_Jx, SL_Jy As Double
+        Dim WL_Jx As Double
+        Dim WL_Jy As Double
+        Dim WL_Jxy As Double
+        Dim SL_Jxy As Double
         For i = 0 To mNPops - 1
             For j = i + 1 To mNPops - 1
-                WL_Hexp_I = 0
-                WL_Hexp_J = 0
-                WL_HxyIJ = 0
+                WL_Jx = 0
+                WL_Jy = 0
+                WL_Jxy = 0
                 For k = 0 To Me.mNLoci - 1
-                    SLHexpI = 0
-                    SLHexpJ = 0
-                    SL_HxyIJ = 0
+                    SL_Jx = 0
+                    SL_Jy = 0
+                    SL_Jxy = 0
                     For n = 0 To Me.mNAlleles(k) - 1
-                        ' Despite their names, these accumulate the sum of squared frequencies
-                        ' (homozygosity), and SL_HxyIJ the sum of cross products.
-                        SLHexpI += mAlleleFrequencies(i, k, n) ^ 2
-                        SLHexpJ += mAlleleFrequencies(j, k, n) ^ 2
-                        SL_HxyIJ += mAlleleFrequencies(i, k, n) * mAlleleFrequencies(j, k, n)
+                        ' SL_Jx and SL_Jy accumulate the sum of squared frequencies (homozygosity),
+                        ' and SL_Jxy the sum of cross products.
+                        SL_Jx += mAlleleFrequencies(i, k, n) ^ 2
+                        SL_Jy += mAlleleFrequencies(j, k, n) ^ 2
+                        SL_Jxy += mAlleleFrequencies(i, k, n) * mAlleleFrequencies(j, k, n)
                     Next
                     'Sample size correction - ala Nei, 1973: (n sum p^2 - 1) / (n - 1)
-                    SLHexpI = (SLHexpI * mSampleSizes(i, k) - 1) / (mSampleSizes(i, k) - 1)
-                    SLHexpJ = (SLHexpJ * mSampleSizes(j, k) - 1) / (mSampleSizes(j, k) - 1)
-                    WL_Hexp_I += SLHexpI
-                    WL_Hexp_J += SLHexpJ
-                    WL_HxyIJ += SL_HxyIJ
+                    SL_Jx = (SL_Jx * mSampleSizes(i, k) - 1) / (mSampleSizes(i, k) - 1)
+                    SL_Jy = (SL_Jy * mSampleSizes(j, k) - 1) / (mSampleSizes(j, k) - 1)
+                    WL_Jx += SL_Jx
+                    WL_Jy += SL_Jy
+                    WL_Jxy += SL_Jxy
                 Next
                 'Population means
-                WL_Hexp_I /= Me.mNLoci
-                WL_Hexp_J /= Me.mNLoci
-                WL_HxyIJ /= Me.mNLoci
-                If WL_Hexp_I * WL_Hexp_J > 0 Then
+                WL_Jx /= Me.mNLoci
+                WL_Jy /= Me.mNLoci
+                WL_Jxy /= Me.mNLoci
+                If WL_Jx * WL_Jy > 0 Then
                     ' This is D = -ln(Jxy / sqrt(Jx*Jy)). For example, Jx = Jy = 0.5 and Jxy =
                     ' 0.25 give -ln(0.5) = 0.693.
-                    D(i, j) = -Math.Log(WL_HxyIJ / Math.Sqrt(WL_Hexp_J * WL_Hexp_I))
+                    D(i, j) = -Math.Log(WL_Jxy / Math.Sqrt(WL_Jy * WL_Jx))
                 Else
                     ' When both means are zero, the second test runs last and the result is 9999.
-                    If WL_Hexp_I = 0 Then
+                    If WL_Jx = 0 Then
                         D(i, j) = 0
                     End If
 
-                    If WL_Hexp_J = 0 Then
+                    If WL_Jy = 0 Then
                         D(i, j) = 9999
                     End If
                 End If
@@ -670,11 +670,11 @@ Public Class CGenotypesInSamples
         'n - mean sample size across populations
 
         Dim i, n As Integer
-        Dim pop_allele_freq As Double
+        Dim pop_het_freq As Double
         Dim sample_size_global As Double
         Dim S2 As Double
         Dim IJexp As Double
-        Dim allele_freq As Double
+        Dim het_freq As Double
         Dim theta_multiple_alleles As Double
 
         Dim num_i, num_j As Integer
@@ -727,49 +727,49 @@ Public Class CGenotypesInSamples
                 ' This is the weighted variance of allele n's frequency across populations,
                 ' divided by (r-1)*nbar.
                 IJexp = IJexp / ((locus_n_pops - 1) * sample_size_global)
-                allele_freq = 0
+                het_freq = 0
                 For j = 0 To Me.NPops - 1
 
-                    pop_allele_freq = 0
+                    pop_het_freq = 0
 
                     For counter = 0 To Me.NIndsPerPop(j) - 1
                         num_i = Me.Genotypes(j, counter, i, 0)
                         num_j = Me.Genotypes(j, counter, i, 1)
                         ' Only heterozygous individuals with both alleles present contribute.
-                        ' After the division below, pop_allele_freq is the proportion of
-                        ' individuals heterozygous for allele n, not the allele frequency.
+                        ' After the division below, pop_het_freq is the proportion of
+                        ' individuals heterozygous for allele n.
                         If num_i <> num_j Then
                             If num_i <> -1 Then
                                 If num_j <> -1 Then
-                                    If num_i = n Then pop_allele_freq += 1
-                                    If num_j = n Then pop_allele_freq += 1
+                                    If num_i = n Then pop_het_freq += 1
+                                    If num_j = n Then pop_het_freq += 1
                                 End If
 
                             End If
 
                         End If
                     Next
-                    pop_allele_freq /= Me.NGenotypesPopLocus(j, i)
-                    allele_freq += Me.NGenotypesPopLocus(j, i) * pop_allele_freq
+                    pop_het_freq /= Me.NGenotypesPopLocus(j, i)
+                    het_freq += Me.NGenotypesPopLocus(j, i) * pop_het_freq
                 Next
 
-                allele_freq = allele_freq / (locus_n_pops * sample_size_global)
+                het_freq = het_freq / (locus_n_pops * sample_size_global)
                 'Theta = Excoffier a / (Excoffier a + b + c)
                 'a
                 theta_a_global = (sample_size_global / S2) * _
                 (IJexp - (1 / (sample_size_global - 1)) * _
                 (iallele_global_freq * (1 - iallele_global_freq) - _
                 (IJexp * ((locus_n_pops - 1) / locus_n_pops)) - _
-                ((1 / 4) * allele_freq)))
+                ((1 / 4) * het_freq)))
 
                 'b
                 theta_b_global = (sample_size_global / (sample_size_global - 1)) * _
                     (iallele_global_freq * (1 - iallele_global_freq) - _
                     (locus_n_pops - 1) * IJexp / locus_n_pops - _
-                    (((2 * sample_size_global) - 1) / (4 * sample_size_global)) * allele_freq)
+                    (((2 * sample_size_global) - 1) / (4 * sample_size_global)) * het_freq)
 
                 'c
-                theta_c_global = (1 / 2) * allele_freq
+                theta_c_global = (1 / 2) * het_freq
 
                 ' a, b and c are summed over every allele at every locus before dividing. Theta is
                 ' therefore a ratio of sums, not an average of per-allele ratios.
@@ -1262,7 +1262,7 @@ Public Class CGenotypesInSamples
     Public Sub CalculateCountsFrequenciesSampleSizes()
 
         'JUST CALCULATES allele frequencies, allele counts and sample size
-        Dim he_num As Double
+        Dim frequency As Double
         Dim allele1, allele2, locus, pop, i_individual, n As Integer
         'Initialize the allele counts array
         ReDim mAlleleCounts(Me.NPops - 1, Me.NLoci - 1, Me.MaxNAlleles - 1)
@@ -1291,9 +1291,9 @@ Public Class CGenotypesInSamples
                     ' individuals with one missing allele give 15 copies, so each frequency is
                     ' count/15. With no copies at all this is 0/0 = NaN, and NaN fails both
                     ' comparisons below, so no error is raised for an empty population and locus.
-                    he_num = mAlleleCounts(pop, locus, n) / mSampleSizes(pop, locus)
-                    Me.mAlleleFrequencies(pop, locus, n) = he_num
-                    total += he_num
+                    frequency = mAlleleCounts(pop, locus, n) / mSampleSizes(pop, locus)
+                    Me.mAlleleFrequencies(pop, locus, n) = frequency
+                    total += frequency
                 Next
                 ' The tolerance allows for rounding in the division. A genotype value outside
                 ' 0..MaxNAlleles-1 fails earlier, on the count array index.
@@ -1310,10 +1310,10 @@ Public Class CGenotypesInSamples
     'by randomizing the alleles within each population and locus
 
     Public Function HWTestPValuesRoussetRaymond(ByVal NRandomizations As Integer) As Double(,)
-        Dim he_aux As Double
+        Dim Ustat1 As Double
         Dim allele1, allele2 As Integer
         Dim D() As Integer
-        Dim LocusPvalue As Double
+        Dim UstatRand As Double
         Dim PvaluesgenotypeRej(,) As Double
         Dim population As Integer
         Dim locus As Integer
@@ -1336,7 +1336,7 @@ Public Class CGenotypesInSamples
                 Next
 
 
-                he_aux = 0
+                Ustat1 = 0
                 ' This is the observed statistic: over homozygotes with both alleles present, the
                 ' sum of 1/p of their allele. Homozygotes for rare alleles weigh more. p is
                 ' positive for any allele present in the sample, so the division is defined.
@@ -1346,7 +1346,7 @@ Public Class CGenotypesInSamples
                     If allele1 <> -1 Then
                         If allele2 <> -1 Then
                             If allele1 = allele2 Then
-                                he_aux += 1 / Me.mAlleleFrequencies(population, locus, allele1)
+                                Ustat1 += 1 / Me.mAlleleFrequencies(population, locus, allele1)
                             End If
                         End If
                     End If
@@ -1357,7 +1357,7 @@ Public Class CGenotypesInSamples
                     ' arrangement. The multiset of gene copies, and hence the allele frequencies
                     ' used as weights, stays unchanged.
                     RandomNumbers.RandomizeArray(D)
-                    LocusPvalue = 0
+                    UstatRand = 0
 
                     For k2 = 0 To mNIndsPerPop(population) - 1
                         allele1 = D((2 * k2))
@@ -1365,14 +1365,14 @@ Public Class CGenotypesInSamples
                         If allele1 <> -1 Then
                             If allele2 <> -1 Then
                                 If allele1 = allele2 Then
-                                    LocusPvalue += 1 / Me.mAlleleFrequencies(population, locus, allele1)
+                                    UstatRand += 1 / Me.mAlleleFrequencies(population, locus, allele1)
                                 End If
                             End If
                         End If
                     Next
                     ' Randomizations with a statistic at least as large are counted, ties included.
                     ' After dividing by NRandomizations the value lies between 0 and 1.
-                    If LocusPvalue >= he_aux Then
+                    If UstatRand >= Ustat1 Then
                         PvaluesgenotypeRej(population, locus) += 1
                     End If
 
