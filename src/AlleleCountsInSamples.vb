@@ -25,7 +25,7 @@ Public Class AlleleCountsInSamples
     Private mAlleleCountsGlobal(,) As Integer 'allele counts over all pops
     Protected mblnCalculatedSampleSizes As Boolean
     Protected mblnCalculatedAlleleFrequencies As Boolean
-    Protected mblnCalculatedAlleleCountsGlobal
+    Protected mblnCalculatedAlleleCountsGlobal As Boolean
     Private mAlleleCountsToString As String
     Private mDataMissing(,) As Boolean
 
@@ -375,8 +375,8 @@ Public Class AlleleCountsInSamples
         Dim Ds0(,) As Double 'to hold -alogs (distance)
         Dim Hexp As Double 'Expected heterozygosity for sanity check calc
         Dim Sanitycheck As Double
-        Dim i As Double
-        Dim j As Double
+        Dim i As Integer
+        Dim j As Integer
 
         'The two matrices have to match, and this step is unavoidable
         Ds = Me.Ds()
@@ -394,9 +394,8 @@ Public Class AlleleCountsInSamples
                     Ds0(i, j) = Ds(i, j) / Sanitycheck
                 End If
                 If Sanitycheck = 0 Then
-                    ' Nothing assigned to a Double is 0. When H is 1 or above, Sanitycheck stays 0
-                    ' and every entry is 0.
-                    Ds0(i, j) = Nothing
+                    ' When H is 1 or above, Sanitycheck stays 0 and every entry is 0.
+                    Ds0(i, j) = 0
                 End If
             Next j
         Next i
@@ -406,9 +405,9 @@ Public Class AlleleCountsInSamples
     End Function
 
     ''' <summary>
-    ''' SumHomozygotes holds the first sample's corrected sum of p^2 and ProdHomozygotes the
-    ''' second's, while Sqrtarg holds the cross product. Each is averaged over loci, and D =
-    ''' -ln(cross / sqrt(first * second)). The diagonal stays 0 from the ReDim.
+    ''' Jx holds the first sample's corrected sum of p^2 and Jy the second's, while Jxy holds the
+    ''' cross product. Each is averaged over loci, and D = -ln(Jxy / sqrt(Jx * Jy)). The diagonal
+    ''' stays 0 from the ReDim.
     ''' </summary>
     Function Ds() As Double(,)
         'chord distance using Bowcock et al. allowing for missing data.
@@ -416,12 +415,12 @@ Public Class AlleleCountsInSamples
         'This measure is a bad one, undocumented because it's rubbish!
 
         Dim dblDs(,) As Double
-        Dim ProdHomozygotes As Double
-        Dim SumHomozygotes As Double
-        Dim Sqrtarg As Double
-        Dim Homozygote_i As Double
-        Dim Homozygote_ii As Double
-        Dim Homozygote_iii As Double
+        Dim Jy As Double
+        Dim Jx As Double
+        Dim Jxy As Double
+        Dim Jx_Locus As Double
+        Dim Jy_Locus As Double
+        Dim Jxy_Locus As Double
 
         Dim i As Integer
         Dim j As Integer
@@ -438,38 +437,38 @@ Public Class AlleleCountsInSamples
         'actual calculation:
         For i = 0 To NPops - 1
             For j = i + 1 To NPops - 1
-                SumHomozygotes = 0
-                ProdHomozygotes = 0
-                Sqrtarg = 0
+                Jx = 0
+                Jy = 0
+                Jxy = 0
                 For iLocus = 0 To NLoci - 1
                     'work over each locus for each paired comparison
-                    Homozygote_i = 0
-                    Homozygote_ii = 0
-                    Homozygote_iii = 0
+                    Jx_Locus = 0
+                    Jy_Locus = 0
+                    Jxy_Locus = 0
                     For n = 0 To NAlleles(iLocus) - 1
                         'sum products of alleles over all alleles
-                        Homozygote_i += AlleleFrequencies(i, iLocus, n) ^ 2
-                        Homozygote_ii += AlleleFrequencies(j, iLocus, n) ^ 2
-                        Homozygote_iii += AlleleFrequencies(i, iLocus, n) * AlleleFrequencies(j, iLocus, n)
+                        Jx_Locus += AlleleFrequencies(i, iLocus, n) ^ 2
+                        Jy_Locus += AlleleFrequencies(j, iLocus, n) ^ 2
+                        Jxy_Locus += AlleleFrequencies(i, iLocus, n) * AlleleFrequencies(j, iLocus, n)
                     Next n
                     ' Nei's correction (n sum p^2 - 1) / (n - 1) makes sum p^2 unbiased. Example:
                     ' n = 10 and sum 0.4 give 0.333. A sample size of 1 divides by zero here.
-                    Homozygote_i = (Homozygote_i * SampleSizes(i, iLocus) - 1) / (SampleSizes(i, iLocus) - 1)
-                    Homozygote_ii = (Homozygote_ii * SampleSizes(j, iLocus) - 1) / (SampleSizes(j, iLocus) - 1)
+                    Jx_Locus = (Jx_Locus * SampleSizes(i, iLocus) - 1) / (SampleSizes(i, iLocus) - 1)
+                    Jy_Locus = (Jy_Locus * SampleSizes(j, iLocus) - 1) / (SampleSizes(j, iLocus) - 1)
 
-                    SumHomozygotes += Homozygote_i
-                    ProdHomozygotes += Homozygote_ii
-                    Sqrtarg += Homozygote_iii
+                    Jx += Jx_Locus
+                    Jy += Jy_Locus
+                    Jxy += Jxy_Locus
 
                 Next iLocus
 
-                SumHomozygotes /= NLoci
-                ProdHomozygotes /= NLoci
-                Sqrtarg /= NLoci
+                Jx /= NLoci
+                Jy /= NLoci
+                Jxy /= NLoci
 
-                If SumHomozygotes * ProdHomozygotes > 0 Then
-                    ' A pair sharing no alleles has Sqrtarg 0, which gives an infinite distance.
-                    dblDs(i, j) = -Math.Log(Sqrtarg / Math.Sqrt(ProdHomozygotes * SumHomozygotes))
+                If Jx * Jy > 0 Then
+                    ' A pair sharing no alleles has Jxy 0, which gives an infinite distance.
+                    dblDs(i, j) = -Math.Log(Jxy / Math.Sqrt(Jy * Jx))
                 Else
                     ' 9999 marks a pair where either sample has a zero homozygosity sum.
                     dblDs(i, j) = 9999
@@ -934,7 +933,7 @@ Public Class AlleleCountsInSamples
         Dim strAllele As String
         Dim blnOK As Boolean
         Dim intNLoci As Integer
-        Dim intSampleSizes() As Integer
+        Dim intNAlleles() As Integer
         Dim intMaxNAlleles As Integer
         Dim strID As String
         Dim response As DialogResult
@@ -1012,7 +1011,7 @@ Public Class AlleleCountsInSamples
             Return False
         End If
 
-        ReDim intSampleSizes(intNLocusNames - 1)
+        ReDim intNAlleles(intNLocusNames - 1)
 
         'loop through strLine for total AlleleCounts in samples
         i = 0
@@ -1025,12 +1024,12 @@ Public Class AlleleCountsInSamples
             ' exactly that many tokens per locus, or reading stops.
             Do
                 Strings.Strings_GetNextString(strTemp, strAllele, "SPACE", "TAB", "", "", "", "")
-                intSampleSizes(j) += 1
+                intNAlleles(j) += 1
             Loop Until strTemp = ""
         Next j
 
         For j = 0 To intNLocusNames - 1
-            If intSampleSizes(j) > intMaxNAlleles Then intMaxNAlleles = intSampleSizes(j)
+            If intNAlleles(j) > intMaxNAlleles Then intMaxNAlleles = intNAlleles(j)
         Next j
 
         Dim intAlleleCounts(,,) As Integer
@@ -1062,9 +1061,9 @@ Public Class AlleleCountsInSamples
                         If response = DialogResult.No Then GoTo errorhandler
                     End If
                 End If
-                For n As Integer = 0 To intSampleSizes(k) - 1
+                For n As Integer = 0 To intNAlleles(k) - 1
                     Strings.Strings_GetNextString(strTemp, strAllele, "SPACE", "TAB", "", "", "", "")
-                    If n < intSampleSizes(k) - 1 And strTemp = "" Then
+                    If n < intNAlleles(k) - 1 And strTemp = "" Then
                         MsgBox("There doesn't seem to be enough data in sample & " & strSampleNames(j) & " at locus " & strLocusNames(k) & ".")
                         GoTo errorhandler
                     End If
@@ -1093,7 +1092,7 @@ Public Class AlleleCountsInSamples
             .mAlleleCounts = intAlleleCounts
             .mMaxNAlleles = intMaxNAlleles
             ' NAlleles here counts columns, including columns that are zero in every sample.
-            .mNAlleles = intSampleSizes
+            .mNAlleles = intNAlleles
             ' IDs and missing-data flags of earlier data are dropped, so the defaults are rebuilt.
             .mAlleleIDs = Nothing
             .mDataMissing = Nothing
@@ -1361,9 +1360,9 @@ errorhandler:
         'sample with less than this is critcally small.
         '############################################Zone 1
 
-        Dim i As Object
-        Dim j As Object
-        Dim k As Object
+        Dim i As Integer
+        Dim j As Integer
+        Dim k As Integer
 
         'NaPop should contain the sum of all alleles markers in 3D.
         'Set up alleles markers so that they can be modifies as alleles are removed in random samples
@@ -1454,13 +1453,13 @@ errorhandler:
         Dim N As Integer 'number of distinct elements (columns)
         Dim NTotal As Integer 'total number of elements
         Dim Nc() As Integer 'array holding the number of alleles for each column
-        Dim blnSampled() As Integer 'array holding how often each has been selected
+        Dim intSampled() As Integer 'array holding how often each has been selected
         Dim i As Integer
         Dim j As Integer
 
         N = NcSample.Length
         ReDim Nc(N - 1)
-        ReDim blnSampled(N - 1)
+        ReDim intSampled(N - 1)
 
         For i = 0 To N - 1
             NTotal += NcSample(i)
@@ -1486,7 +1485,7 @@ errorhandler:
                     NTotal -= 1
                     'reduce population
                     Nc(j) -= 1
-                    blnSampled(j) += 1
+                    intSampled(j) += 1
                     Exit For
                 End If
             Next j
@@ -1494,23 +1493,23 @@ errorhandler:
             'continue until all alleles chosen/resampled.
         Next i
 
-        Return blnSampled
+        Return intSampled
     End Function
 
     Function RandomlySelectAllele(ByVal pop As Integer, ByVal locus As Integer) As Integer
         'returns an integer indicating which allele corresponds to a randomnly
         'selected piece of DNA.
 
-        Dim intSampleSize As Integer
+        Dim intDrawn As Integer
         Dim i As Integer
 
         ' Picks one gene copy uniformly, so each allele is chosen in proportion to its count.
         ' Error 9999 is raised if the counts sum to less than the sample size.
-        intSampleSize = RandomNumbers.RandomInteger(1, SampleSizes(pop, locus))
+        intDrawn = RandomNumbers.RandomInteger(1, SampleSizes(pop, locus))
         Dim intCounter As Integer
         For i = 0 To NAlleles(locus) - 1
             intCounter += AlleleCounts(pop, locus, i)
-            If intCounter >= intSampleSize Then
+            If intCounter >= intDrawn Then
                 Return i
             End If
         Next i
