@@ -223,7 +223,7 @@ NextJ:
         ' Every node except the root (index NNodes - 1) has a parent. The lower-numbered child
         ' goes into Br1 and the other into Br2.
         For i = 0 To NNodes - 2
-            parent = CInt(Ancestors(i))
+            parent = Ancestors(i)
             If Br1(parent) = -1 Then
                 Br1(parent) = i
             Else
@@ -260,8 +260,8 @@ NextJ:
         Dim Ancestor2 As Integer
         Dim AncestorTime1 As Double
         Dim AncestorTime2 As Double
-        Ancestor1 = CInt(Ancestors(node1))
-        Ancestor2 = CInt(Ancestors(node2))
+        Ancestor1 = Ancestors(node1)
+        Ancestor2 = Ancestors(node2)
         AncestorTime1 = Times(Ancestor1)
         AncestorTime2 = Times(Ancestor2)
         ' Two different parents of the same age give no way to choose which side to climb, so this
@@ -330,7 +330,7 @@ NextJ:
         'find max genetic id
         If CountGene Is Nothing Then
             For i = 0 To NTips - 1
-                GeneticID = CInt(GeneticIDs(i))
+                GeneticID = GeneticIDs(i)
                 If GeneticID > MaxID Then MaxID = GeneticID
                 GenesAtTips(GeneticID) = True
             Next
@@ -340,7 +340,7 @@ NextJ:
             'conditionally count genes
             For i = 0 To NTips - 1
                 If CountGene(i) Then            'note: count will only matter if tips are PSMs
-                    GeneticID = CInt(GeneticIDs(i))
+                    GeneticID = GeneticIDs(i)
                     If GeneticID > MaxID Then MaxID = GeneticID
                     GenesAtTips(GeneticID) = True
                 End If
@@ -434,7 +434,7 @@ NextJ:
         'hi to low nodes (going up the tree) so
         'GeneticIDs of parents have been computed prior
         For Node0 = NNodes - 2 To 0 Step -1
-            Ancestor0 = CInt(Ancestors(Node0))
+            Ancestor0 = Ancestors(Node0)
             Time0 = Times(Ancestor0)
             Time1 = Times(Node0)
             'gamma rate
@@ -453,7 +453,7 @@ NextJ:
                     NMutationsOnBranch -= 1
                 End If
             Next i
-            GeneticID = CInt(GeneticIDs(Ancestor0) + NMutationsOnBranch)
+            GeneticID = GeneticIDs(Ancestor0) + NMutationsOnBranch
             GeneticIDs(Node0) = GeneticID
         Next Node0
 
@@ -473,7 +473,7 @@ NextJ:
         'hi to low nodes (going up the tree) so
         'GeneticIDs of parents have been computed prior
         For Node0 = NNodes - 2 To 0 Step -1
-            Ancestor0 = CInt(Ancestors(Node0))
+            Ancestor0 = Ancestors(Node0)
             Time0 = Times(Ancestor0)
             Time1 = Times(Node0)
             'gamma rate
@@ -482,7 +482,7 @@ NextJ:
             ' branch length is zero. Nodes are visited from high to low index so the parent's ID
             ' is already set.
             If RandomNumbers.PoissonZero(u * deltaTime) Then
-                GeneticID = CInt(GeneticIDs(Ancestor0))
+                GeneticID = GeneticIDs(Ancestor0)
             Else
                 'mutate
                 alleles += 1
@@ -502,7 +502,7 @@ NextJ:
         Dim alleles As Integer
         Dim r As Double, Node0 As Integer, Ancestor0 As Integer, dt As Double, Time0, Time1 As Double
         Dim GI As Integer
-        Dim NotInList() As Boolean
+        Dim Mutated() As Boolean
         Dim NAlleles As Integer
         Dim NReps As Integer
         Dim K0 As Integer
@@ -511,7 +511,7 @@ NextJ:
         Dim p As Double
         Dim L As Double
         Dim N As Integer
-        NotInList = New Boolean(NNodes) {}
+        Mutated = New Boolean(NNodes) {}
         Dim NTips As Integer = (Me.NNodes + 1) / 2
 
         'assumes T(j) is a measure of intensity of mutations
@@ -522,7 +522,7 @@ NextJ:
         ' weight stays zero.
         For Node0 = 0 To NNodes - 2
             Tj = Times(Node0)
-            Ancestor0 = CInt(Ancestors(Node0))
+            Ancestor0 = Ancestors(Node0)
             Time0 = Times(Ancestor0)
             dt = Time0 - Tj
             ' A zero-length branch raises instead of receiving weight zero.
@@ -555,19 +555,19 @@ PickNode:
                 ' The cumulative weight is scanned from the highest node down, and the first node
                 ' where it passes r is chosen.
                 For Node0 = NNodes - 1 To 0 Step -1
-                    'note: need to set NotInList to false after simulation reset
+                    'note: need to set Mutated to false after simulation reset
                     L += u(Node0)
                     If L > r Then
                         ' A branch that already carries a mutation forces a new draw, so each
                         ' branch holds at most one.
-                        If NotInList(Node0) Then 'gene was previously mutated
+                        If Mutated(Node0) Then 'gene was previously mutated
                             GoTo PickNode
                         Else
                             alleles += 1
                             GeneticIDs(Node0) = alleles
-                            NotInList(Node0) = True
+                            Mutated(Node0) = True
                             GoTo AccountedFor 'Goto #1
-                        End If  'end If #1 NotInList...
+                        End If  'end If #1 Mutated...
                     End If
                 Next Node0
 
@@ -584,9 +584,9 @@ AccountedFor:
             ' mutated ones are numbered 1, 2, ... in descending node order. This overwrites the
             ' IDs set while placing mutations.
             For Node0 = NNodes - 2 To 0 Step -1
-                If Not NotInList(Node0) Then
+                If Not Mutated(Node0) Then
                     'genes were not mutated--take on id of ancestor
-                    GeneticIDs(Node0) = GeneticIDs(CInt(Ancestors(Node0)))
+                    GeneticIDs(Node0) = GeneticIDs(Ancestors(Node0))
                 Else
                     NAlleles += 1
                     GeneticIDs(Node0) = NAlleles
@@ -595,7 +595,7 @@ AccountedFor:
             Next Node0
 
             N = NAllelesAtTreeTips(CountGene)
-            ' NotInList carries over between rounds, so earlier mutations stay and only the
+            ' Mutated carries over between rounds, so earlier mutations stay and only the
             ' shortfall k - N is added.
             If N < k Then
                 K0 = k - N
@@ -645,7 +645,7 @@ AccountedFor:
         K0 = k - 1
         For Node0 = 1 To NNodes - 1
             Tj = Times(Node0)
-            Ancestor0 = CInt(Ancestors(Node0))
+            Ancestor0 = Ancestors(Node0)
             Time0 = Times(Ancestor0)
             dt = Time0 - Tj
             L += dt
@@ -673,7 +673,7 @@ AccountedFor:
                 r = RandomNumbers.RandomDouble()
                 L = 0
                 For Node0 = NNodes - 1 To 1 Step -1
-                    'note: need to set NotInList to False after simulation reset
+                    'note: need to set Mutated to False after simulation reset
                     L += u(Node0)
                     If L > r Then
                         'add one step in a random direction
@@ -695,7 +695,7 @@ AccountedFor:
 
             'determine total number of alleles
             For Node0 = NNodes - 1 To 1 Step -1
-                Ancestor0 = CInt(Ancestors(Node0))
+                Ancestor0 = Ancestors(Node0)
                 GeneticIDs(Node0) = GeneticIDs(Ancestor0) + NMutations(Node0)
             Next Node0
             N = NAllelesAtTreeTips(CountGene)
@@ -725,7 +725,7 @@ AccountedFor:
         ' example, 5, 2, 5, 7 becomes 0, 1, 0, 2. The arrays are sized by the largest incoming ID,
         ' which must not be negative.
         For i = 0 To NNodes - 1
-            j = CInt(GeneticIDs(i))
+            j = GeneticIDs(i)
             If Not TipAlreadyCounted(j) Then
                 TipAlreadyCounted(j) = True
                 NAlleles += 1
@@ -737,7 +737,7 @@ AccountedFor:
         'find max genetic id
         NAlleles = 0
         For i = 0 To Me.NTips() - 1
-            If GeneticIDs(i) > NAlleles Then NAlleles = CInt(GeneticIDs(i))
+            If GeneticIDs(i) > NAlleles Then NAlleles = GeneticIDs(i)
         Next i
 
         'count genes
@@ -877,7 +877,7 @@ AccountedFor:
                     If RT0 > RND Then
                         NodeNumber += 1
                         CoalesceTwoNodes(j, N, NodesToCoalesce, t0, NodeNumber)
-                        GoTo ExitObj
+                        GoTo NextEvent
                     End If
                 End If
             Next j
@@ -894,7 +894,7 @@ AccountedFor:
                         If RT0 > 1.00000001 Then Err.Raise(9999)
                         If RT0 > RND Then
                             MigrateNode(j2, k, N, NodesToCoalesce)
-                            GoTo ExitObj
+                            GoTo NextEvent
                         End If
 
                     End If
@@ -902,7 +902,7 @@ AccountedFor:
             Next j2
 
             Err.Raise(9999, , "No event was selected.")
-ExitObj:
+NextEvent:
 
         Loop While NodeNumber <> mmNNodes - 1
         Return True
@@ -1057,7 +1057,7 @@ NextOne:
         Dim i As Integer
 
         If N(pop) < 2 Then
-            Err.Raise("9999", , "Program is trying to coalesce two nodes, but only one if available.")
+            Err.Raise(9999, , "Program is trying to coalesce two nodes, but only one if available.")
         End If
 
         'select first node
@@ -1119,23 +1119,23 @@ NextOne:
 
     ''' <summary>Combines one combined population into one which corresponds to an isolation event.</summary>
     Public Sub CombinePops(ByVal AncestralPop As CIsolationHistory.AncestralPopulation, ByRef N() As Integer, ByRef Nodes(,) As Integer)
-        Dim NPops As Integer = AncestralPop.PopIndex
-        Dim NChild As Integer
+        Dim AncestorIndex As Integer = AncestralPop.PopIndex
+        Dim ChildPop As Integer
         Dim Node As Integer
         Dim i As Integer
         Dim j As Integer
         Dim NextNode As Integer
-        For Each NChild In AncestralPop.DescendantPopulations
-            For i = 0 To N(NChild) - 1
-                Node = Nodes(NChild, i)
-                Nodes(NChild, i) = -1
+        For Each ChildPop In AncestralPop.DescendantPopulations
+            For i = 0 To N(ChildPop) - 1
+                Node = Nodes(ChildPop, i)
+                Nodes(ChildPop, i) = -1
                 ' Writing starts at slot 0 of the ancestral row, so that row must be empty when
                 ' its period begins.
-                Nodes(NPops, NextNode) = Node
+                Nodes(AncestorIndex, NextNode) = Node
                 NextNode += 1
             Next i
-            N(NPops) += N(NChild)
-            N(NChild) = 0
+            N(AncestorIndex) += N(ChildPop)
+            N(ChildPop) = 0
         Next
     End Sub
 

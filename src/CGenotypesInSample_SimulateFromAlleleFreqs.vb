@@ -184,10 +184,10 @@ Public Class CGenotypesInSample_SimulateFromAlleleFreqs
 
         Dim ur As Integer 'allele ur drawn from distribution table
         Dim ue As Integer 'allele ue drawn from distribution table
-        Dim uhmm() As Boolean 'column variable for distribution table
+        Dim AlleleSeen() As Boolean 'raw alleles already seen at this locus
         Dim j As Integer
         Dim i, c As Integer
-        Dim num() As Integer
+        Dim NewIndex() As Integer
         Dim AlleleFreq(mmNAlleles - 1) As Double
 
         ' Redimensioning mNAlleles resets its counts to 0, which the distinct-allele counting
@@ -233,10 +233,10 @@ Public Class CGenotypesInSample_SimulateFromAlleleFreqs
             Next
 
 
-            ' Fresh for each locus: uhmm marks raw alleles already seen, and num maps each raw
-            ' allele to its new index.
-            ReDim num(mmNAlleles - 1)
-            ReDim uhmm(mmNAlleles - 1)
+            ' Fresh for each locus: AlleleSeen marks raw alleles already seen, and NewIndex maps each
+            ' raw allele to its new index.
+            ReDim NewIndex(mmNAlleles - 1)
+            ReDim AlleleSeen(mmNAlleles - 1)
 
             For i = 0 To mNInds - 1
 
@@ -244,21 +244,21 @@ Public Class CGenotypesInSample_SimulateFromAlleleFreqs
                 ue = mGenotypes(i, j, 1)
                 ' New indices follow the order of first appearance: if the first individual is raw
                 ' 3/1, then 3 becomes 0 and 1 becomes 1.
-                If Not (uhmm(ur)) Then
-                    uhmm(ur) = True
+                If Not (AlleleSeen(ur)) Then
+                    AlleleSeen(ur) = True
                     NAlleles(j) = NAlleles(j) + 1
-                    num(ur) = NAlleles(j) - 1
-                    mAlleleIDs(j, num(ur)) = "A" & ur + 1
+                    NewIndex(ur) = NAlleles(j) - 1
+                    mAlleleIDs(j, NewIndex(ur)) = "A" & ur + 1
                 End If
-                If Not (uhmm(ue)) Then
-                    uhmm(ue) = True
+                If Not (AlleleSeen(ue)) Then
+                    AlleleSeen(ue) = True
                     NAlleles(j) = NAlleles(j) + 1
-                    num(ue) = NAlleles(j) - 1
-                    mAlleleIDs(j, num(ue)) = "A" & ue + 1
+                    NewIndex(ue) = NAlleles(j) - 1
+                    mAlleleIDs(j, NewIndex(ue)) = "A" & ue + 1
                 End If
 
-                mGenotypes(i, j, 0) = num(ur)
-                mGenotypes(i, j, 1) = num(ue)
+                mGenotypes(i, j, 0) = NewIndex(ur)
+                mGenotypes(i, j, 1) = NewIndex(ue)
             Next
 
 
