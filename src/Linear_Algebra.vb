@@ -106,7 +106,7 @@ EndOfSub:
         Dim Result(Size - 1, Size - 1) As Double
         ' Augmented matrix [A | I], Size rows by 2*Size columns; the right half becomes the
         ' inverse.
-        Dim Temp(Size - 1, 2 * Size - 1) As Object, CL As Integer
+        Dim Temp(Size - 1, 2 * Size - 1) As Double, CL As Integer
         Dim i, k, m, n As Integer
 
         For n = 0 To Size - 1
@@ -124,7 +124,7 @@ EndOfSub:
             ' Partial pivoting: the row at or below k with the largest absolute value in column k.
             CL = k
             For n = k + 1 To Size - 1
-                If Math.Abs(CDbl(Temp(n, k))) > Math.Abs(CDbl(Temp(CL, k))) Then CL = n
+                If Math.Abs(Temp(n, k)) > Math.Abs(Temp(CL, k)) Then CL = n
             Next n
             If CL <> k Then
                 ' Columns left of k are already zero in both rows, so the swap starts at k.

@@ -13,7 +13,7 @@ Public Module Phylogeny
         Dim n As Int32 = UBound(dij) + 1
         Dim m As Int32
         Dim sTree As String
-        Dim Trees(n - 1, n - 1) As Object
+        Dim Trees(n - 1, n - 1) As Double
         For i = 0 To n - 2
             For j = i + 1 To n - 1
                 Trees(i, j) = dij(i, j)
@@ -22,7 +22,7 @@ Public Module Phylogeny
         Next i
 
         '-------------initialize arrays of use with NJ phases
-        Dim Ri() As Object
+        Dim Ri() As Double
         Dim DIJ_Star(,) As Double
         Dim IMin, JMin, MaxJ As Int32
         '-------------number the tips as they'll still be numbered

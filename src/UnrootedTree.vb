@@ -160,7 +160,7 @@ Public Class UnrootedTree
                 strTemp = strTemp & mSampleIDs(i).PadRight(MaxIDLength) & vbTab & _
                 mSampleIDs(J).PadRight(MaxIDLength) & vbTab
                 strTemp = strTemp & Format(mDObs(i, J), "0.0000") & vbTab & Format(D(i, J), "0.0000")
-                If (i <> mNSamples & CStr(J)) <> mNSamples Then strTemp &= vbCrLf
+                strTemp &= vbCrLf
             Next J
         Next i
 
@@ -176,9 +176,9 @@ Public Class UnrootedTree
         Dim i As Integer, J As Integer
         Dim k As Integer, minrow As Integer, mincol As Integer
         Dim BranchLength1 As Double, BranchLength2 As Double
-        Dim sum_d_i() As Object
+        Dim sum_d_i() As Double
         Dim Dist_temp(,) As Double, jn_distance As Double
-        Dim maxD As Double
+        Dim minQ As Double
         Dim strDescendent() As String, IntTempArray() As Integer
         Dim k2 As Integer
         Dim OldRow_kCol()() As Integer, j2 As Integer
@@ -255,7 +255,7 @@ Public Class UnrootedTree
             ReDim Dist_temp2(Nrow1 - 1, Nrow1 - 1)
             ' 9999 acts as a ceiling. If no Q falls below it, for example with very large
             ' distances or NaN values, the check after the search raises.
-            maxD = 9999
+            minQ = 9999
 
             'find the min D_ijstar
             For i = 0 To Nrow1 - 1
@@ -266,15 +266,15 @@ Public Class UnrootedTree
                     ' minrow is always less than mincol. On a tie the first pair in row order is
                     ' kept.
                     Dist_temp2(i, J) = Dist_temp(i, J) - (sum_d_i(i) + sum_d_i(J)) / (Nrow1 - 2)
-                    If Dist_temp2(i, J) < maxD Then
+                    If Dist_temp2(i, J) < minQ Then
                         minrow = i
                         mincol = J
-                        maxD = Dist_temp2(i, J)
+                        minQ = Dist_temp2(i, J)
                     End If
                 Next J
             Next i
 
-            If maxD = 9999 Then Err.Raise(9999, , "Can't find minimum rate selected distance.")
+            If minQ = 9999 Then Err.Raise(9999, , "Can't find minimum rate selected distance.")
 
             'compute branch lengths
             jn_distance = Dist_temp(minrow, mincol) / 2 + (sum_d_i(minrow) - sum_d_i(mincol)) / (2 * (Nrow1 - 2))
