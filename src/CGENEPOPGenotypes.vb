@@ -145,10 +145,10 @@ Public Class CGENEPOPGenotypes
         Dim RequiredArraySize As Integer
         Dim DefinedAlleles(,) As Boolean
 
-        Dim SortedArray() As Integer
+        Dim CodeOfAlleleID() As Integer
         Dim AlleleID As Integer 'Temp variable to store the AlleleID
         Dim AlleleCode As Integer
-        Dim TempArray() As Integer
+        Dim SortedIDs() As Integer
         Dim Allele As Integer
 
         Dim TempString As String
@@ -405,21 +405,21 @@ Public Class CGENEPOPGenotypes
         ' slots per locus to mMaxNAlleles while keeping the first-seen IDs for the sort below.
         ReDim Preserve mAlleleIDs(mNLoci - 1, mMaxNAlleles - 1)
         For Locus = 0 To mNLoci - 1
-            ' SortedArray maps a raw allele ID to its code. For example, alleles 120, 104 and 132
-            ' sort to 104, 120, 132 and get codes 0, 1, 2. It is sized 1000 so any raw ID can
+            ' CodeOfAlleleID maps a raw allele ID to its code. For example, alleles 120, 104 and
+            ' 132 sort to 104, 120, 132 and get codes 0, 1, 2. It is sized 1000 so any raw ID can
             ' index it.
-            ReDim SortedArray(999)
-            ReDim TempArray(mNAlleles(Locus) - 1)
+            ReDim CodeOfAlleleID(999)
+            ReDim SortedIDs(mNAlleles(Locus) - 1)
 
             For i = 0 To mNAlleles(Locus) - 1
-                TempArray(i) = mAlleleIDs(Locus, i)
+                SortedIDs(i) = mAlleleIDs(Locus, i)
             Next i
-            Array.Sort(TempArray)
+            Array.Sort(SortedIDs)
 
             For AlleleCode = 0 To mNAlleles(Locus) - 1
-                tempInteger = TempArray(AlleleCode)
+                tempInteger = SortedIDs(AlleleCode)
                 mAlleleIDs(Locus, AlleleCode) = tempInteger
-                SortedArray(tempInteger) = AlleleCode
+                CodeOfAlleleID(tempInteger) = AlleleCode
             Next AlleleCode
 
             For Pop = 0 To mNPops - 1
@@ -431,7 +431,7 @@ Public Class CGENEPOPGenotypes
                     If AlleleID = 0 Then
                         mGenotypes(Pop, Ind, Locus, 0) = -1
                     Else
-                        AlleleCode = SortedArray(AlleleID)
+                        AlleleCode = CodeOfAlleleID(AlleleID)
                         mGenotypes(Pop, Ind, Locus, 0) = AlleleCode
                         ' Sample size counts allele copies, not individuals, so a fully scored
                         ' diploid adds 2. Frequencies below are therefore count divided by copies,
@@ -444,7 +444,7 @@ Public Class CGENEPOPGenotypes
                     If AlleleID = 0 Then
                         mGenotypes(Pop, Ind, Locus, 1) = -1
                     Else
-                        AlleleCode = SortedArray(AlleleID)
+                        AlleleCode = CodeOfAlleleID(AlleleID)
                         mGenotypes(Pop, Ind, Locus, 1) = AlleleCode
                         mSampleSizes(Pop, Locus) += 1
                         mAlleleCounts(Pop, Locus, AlleleCode) += 1

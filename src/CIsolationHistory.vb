@@ -34,18 +34,18 @@ Public Class CIsolationHistory
         Debug.Assert(Arrays_Sum(mmTimes) > 0)
 
         Dim i, j, k, Ancestor_j, PopIndex, TimePeriod, DescendantPopNum As Integer
-        ' These locals shadow the fields of the same names. The TimePeriods field is later
-        ' given the shifted times, not these per-period population counts.
-        Dim TimePeriods(), SampleSizes() As Integer
+        ' NPopsInPeriod counts the populations in each time period; the TimePeriods field is later
+        ' given the shifted times. The local SampleSizes shadows the field of the same name.
+        Dim NPopsInPeriod(), SampleSizes() As Integer
         'define number of TimePeriods AKA Number of Generations
         NTimePeriods = Math.Log(mmNPops) / Math.Log(2) + 1
         Debug.Assert(2 ^ (NTimePeriods - 1) = mmNPops)
         Debug.Assert(NTimePeriods - 1 = mmTimes.Length)
         'Make IsoPopHist - assume perfect binary tree - equal splits at each node, equal sample sizes at each present-day node
-        ReDim TimePeriods(NTimePeriods - 1)   'number of time periods
-        TimePeriods(0) = mmNPops
+        ReDim NPopsInPeriod(NTimePeriods - 1)   'number of time periods
+        NPopsInPeriod(0) = mmNPops
         For i = 1 To NTimePeriods - 1       'each time period, counting from 0
-            TimePeriods(i) = TimePeriods(i - 1) / 2
+            NPopsInPeriod(i) = NPopsInPeriod(i - 1) / 2
         Next i
 
         ' Shifting right makes mmTimes(j) the time from period j - 1 to period j, with the
@@ -67,7 +67,7 @@ Public Class CIsolationHistory
         DescendantPopNum = 0        'counter for index of descendant populations, which start with index 0
         AncestralPopulations.Clear()
         For TimePeriod = 1 To NTimePeriods - 1      'loop through times from time period 1
-            For Ancestor_j = 1 To TimePeriods(TimePeriod)           'loop through each intermediate population in that time period
+            For Ancestor_j = 1 To NPopsInPeriod(TimePeriod)           'loop through each intermediate population in that time period
                 TempAP = New AncestralPopulation
                 ReDim TempAP.DescendantPopulations(1)
                 TempAP.PopIndex = PopIndex

@@ -45,7 +45,6 @@ Public Class CMigrationHistory
     Public Sub MakeMigEvoHist_GridSteppingStones(ByVal mmNLoci As Int32, ByVal mmNGenesPerSample As Int32, ByVal mmNPops As Int32, _
         ByVal mmNe As Int32, ByVal mmM As Double, ByVal mmU As Double, ByVal mmMutationModel As String)
 
-        Dim ifigindex As Int32
         Dim Ipop As Int32
         Dim NRows As Int32
 
@@ -61,10 +60,10 @@ Public Class CMigrationHistory
 
         ReDim NGenesPerSample(0 To mmNPops - 1)
         ReDim Ne(0 To mmNPops - 1)
-        For ifigindex = 0 To mmNPops - 1
-            NGenesPerSample(ifigindex) = mmNGenesPerSample
-            Ne(ifigindex) = mmNe
-        Next ifigindex
+        For Ipop = 0 To mmNPops - 1
+            NGenesPerSample(Ipop) = mmNGenesPerSample
+            Ne(Ipop) = mmNe
+        Next Ipop
 
         ' Populations are numbered row by row. For example, with NRows = 3, population 4 gets rate
         ' mmM to 1, 3, 5 and 7. The diagonal and all non-neighbours stay 0 from the ReDim.
@@ -82,7 +81,6 @@ Public Class CMigrationHistory
 
     '*******************************************************************************
     Public Sub MakeMigEvoHist_ArbitraryMigrationMatrix(ByVal mmNLoci As Int32, ByVal mmNGenesPerSample As Int32, ByVal mmNPops As Int32, ByVal mmNe As Int32, ByVal mmM(,) As Double, ByVal mmU As Double, ByVal mmMutationModel As String)
-        Dim ifigindex As Int32
         Dim Jpop As Int32
         Dim Ipop As Int32
 
@@ -93,10 +91,10 @@ Public Class CMigrationHistory
 
         ReDim NGenesPerSample(0 To mmNPops - 1)
         ReDim Ne(0 To mmNPops - 1)
-        For ifigindex = 0 To mmNPops - 1
-            NGenesPerSample(ifigindex) = mmNGenesPerSample
-            Ne(ifigindex) = mmNe
-        Next ifigindex
+        For Ipop = 0 To mmNPops - 1
+            NGenesPerSample(Ipop) = mmNGenesPerSample
+            Ne(Ipop) = mmNe
+        Next Ipop
 
         ReDim M(0 To mmNPops - 1, 0 To mmNPops - 1)
         For Ipop = 0 To mmNPops - 1
@@ -109,7 +107,6 @@ Public Class CMigrationHistory
     End Sub
     '*******************************************************************************
     Public Sub MakeMigEvoHist_LinearSteppingStones(ByVal mmNLoci As Int32, ByVal mmNGenesPerSample As Int32, ByVal mmNPops As Int32, ByVal mmNe As Int32, ByVal mmM As Double, ByVal mmU As Double, ByVal mmMutationModel As String)
-        Dim ifigindex As Int32
         Dim Ipop As Int32
         NLoci = mmNLoci
         NSamples = mmNPops
@@ -118,10 +115,10 @@ Public Class CMigrationHistory
 
         ReDim NGenesPerSample(0 To mmNPops - 1)
         ReDim Ne(0 To mmNPops - 1)
-        For ifigindex = 0 To mmNPops - 1
-            NGenesPerSample(ifigindex) = mmNGenesPerSample
-            Ne(ifigindex) = mmNe
-        Next ifigindex
+        For Ipop = 0 To mmNPops - 1
+            NGenesPerSample(Ipop) = mmNGenesPerSample
+            Ne(Ipop) = mmNe
+        Next Ipop
 
         ' Only adjacent populations exchange migrants. The two end populations have a single
         ' neighbour, and the diagonal stays 0.

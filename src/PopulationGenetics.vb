@@ -106,16 +106,16 @@ Public Module PopulationGenetics
         ByVal a3 As Int32, ByVal a4 As Int32) As Int32
 
         ' (1,2) and (2,3) share 1; (1,1) and (1,2) share 1; (1,1) and (1,1) share 2.
-        If CBool(a1 = a3) Then
-            If CBool(a2 = a4) Then Return 2
+        If a1 = a3 Then
+            If a2 = a4 Then Return 2
         End If
-        If CBool(a1 = a4) Then
-            If CBool(a2 = a3) Then Return 2
+        If a1 = a4 Then
+            If a2 = a3 Then Return 2
         End If
-        If CBool(a1 <> a3) Then
-            If CBool(a1 <> a4) Then
-                If CBool(a2 <> a3) Then
-                    If CBool(a2 <> a4) Then Return 0
+        If a1 <> a3 Then
+            If a1 <> a4 Then
+                If a2 <> a3 Then
+                    If a2 <> a4 Then Return 0
                 End If
             End If
         End If
@@ -128,16 +128,16 @@ Public Module PopulationGenetics
     Public Function NMismatchesBetweenGenotypes(ByVal a1 As Int32, ByVal a2 As Int32, _
     ByVal a3 As Int32, ByVal a4 As Int32) As Int32
 
-        If CBool(a1 = a3) Then
-            If CBool(a2 = a4) Then Return 0
+        If a1 = a3 Then
+            If a2 = a4 Then Return 0
         End If
-        If CBool(a1 = a4) Then
-            If CBool(a2 = a3) Then Return 0
+        If a1 = a4 Then
+            If a2 = a3 Then Return 0
         End If
-        If CBool(a1 <> a3) Then
-            If CBool(a1 <> a4) Then
-                If CBool(a2 <> a3) Then
-                    If CBool(a2 <> a4) Then Return 2
+        If a1 <> a3 Then
+            If a1 <> a4 Then
+                If a2 <> a3 Then
+                    If a2 <> a4 Then Return 2
                 End If
             End If
         End If

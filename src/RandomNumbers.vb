@@ -174,12 +174,10 @@ Public Module RandomNumbers
     ''' <param name="p">Parameter p of the beta distribution, shape 1</param>
     ''' <param name="q">Parameter q of the beta distribution, shape 2</param>
     Public Function RandomNumbersBeta(ByVal p As Double, ByVal q As Double) As Double
-        Dim Alpha, Beta, Delta, Gamma, u1, u2, v, w, y As Double
+        Dim Alpha, Delta, Gamma, u1, u2, v, w, y As Double
         ' A zero shape returns 0 without sampling.
         If p = 0 Then Return 0
         If q = 0 Then Return 0
-        ' Beta holds e, so Beta ^ v is exp(v).
-        Beta = 2.71828182845905
         Alpha = p + q
         If Minimum(p, q) <= 1 Then
             Delta = Maximum(1 / p, 1 / q)
@@ -192,7 +190,7 @@ Public Module RandomNumbers
             u1 = RandomDouble()
             u2 = RandomDouble()
             v = Delta * System.Math.Log(u1 / (1 - u1))
-            w = p * (Beta ^ v)
+            w = p * (Math.E ^ v)
         Loop Until Alpha * System.Math.Log(Alpha / (q + w)) + Gamma * v - 1.3862944 >= Math.Log(u1 ^ 2 * u2)
         y = w / (q + w)
         Return y
@@ -360,13 +358,13 @@ Public Module RandomNumbers
     ''' </summary>
     ''' <returns>Boolean of whether or not the function resulted in a poisson 0.</returns>
     Public Function PoissonZero(ByVal u As Double) As Boolean
-        ' The cap keeps 2.71828182845905 ^ u finite for the division; exp(700) is near 1e304,
+        ' The cap keeps Math.E ^ u finite for the division; exp(700) is near 1e304,
         ' below the Double maximum. The mean must still be positive.
         If u > 700 Then u = 700
         If u <= 0 Then Err.Raise(9999, , "Program is trying to determine whether a Poisson Event with a mean of " & u & "occurred.")
         Dim er As Double = RandomDouble()
         ' The chance of a zero count for a Poisson with mean u is exp(-u).
-        If er < 1.0 / 2.71828182845905 ^ u Then Return True
+        If er < 1.0 / Math.E ^ u Then Return True
         Return False
     End Function
 

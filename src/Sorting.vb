@@ -111,40 +111,39 @@ Public Module Sorting
         'PROCEDURES USED: SwapIntegers, Heapify
         'NOTES: 1) Note that the key array is not changed
         '       2) Sorts thousands of values (100,000) in a second 
-        Dim intArrayUBound As Integer = Keys.Length
-        ' intArrayUBound holds the count and intArrayLBound the last index. An empty Keys gives an
-        ' empty result.
-        Dim intArrayLBound As Integer = intArrayUBound - 1
-        Dim HS(intArrayLBound) As Integer
+        Dim intCount As Integer = Keys.Length
+        ' An empty Keys gives an empty result.
+        Dim intUBound As Integer = intCount - 1
+        Dim HS(intUBound) As Integer
 
         Dim n As Integer
         Dim HS2() As Integer
         Dim i As Integer 'loop index
 
         'Setup original index values: 0, 1, 2, 3, ....
-        For i = 0 To intArrayLBound
+        For i = 0 To intUBound
             HS(i) = i
         Next
 
         'Begin main heap sort
-        For i = (intArrayUBound \ 2) - 1 To 0 Step -1 'calculate index of last parent node. In .NET round values instead of truncing (that's why the integer division works better than most people think!)
+        For i = (intCount \ 2) - 1 To 0 Step -1 'calculate index of last parent node. In .NET round values instead of truncing (that's why the integer division works better than most people think!)
             ' Ascending keeps the largest key on top, and each pass moves it to the end.
             ' Descending keeps the smallest on top, which gives a descending result.
-            Heapify(Keys, HS, i, intArrayUBound, blnDescending) 'create heap (parents are larger than children for every branch)
+            Heapify(Keys, HS, i, intCount, blnDescending) 'create heap (parents are larger than children for every branch)
         Next i
 
         ' Each pass moves the top key to position n and shrinks the heap to n items, so positions
         ' from n onward are final.
-        For n = intArrayUBound - 1 To 1 Step -1 'loop swaps top node with rightmost leaf, ignore HS(0) as this is automatically swapped by the n = 1 loop
+        For n = intCount - 1 To 1 Step -1 'loop swaps top node with rightmost leaf, ignore HS(0) as this is automatically swapped by the n = 1 loop
             SwapIntegers(HS(0), HS(n))     'swap nodes
             Heapify(Keys, HS, 0, n, blnDescending) 'reheapify
         Next
 
         'Descending section
         If blnDescending Then
-            ReDim HS2(intArrayLBound)
-            For i = 0 To intArrayLBound
-                HS2(i) = intArrayUBound - 1 - HS(i)
+            ReDim HS2(intUBound)
+            For i = 0 To intUBound
+                HS2(i) = intCount - 1 - HS(i)
             Next
         End If
 
@@ -156,34 +155,34 @@ Public Module Sorting
         'PROCEDURES USED: SwapIntegers, Heapify
         'NOTES: 1) Note that the key array is not changed
         '       2) Sorts thousands of values (100,000) in a second 
-        Dim intArrayUBound As Integer = Keys.Length
-        Dim intArrayLBound As Integer = intArrayUBound - 1
-        Dim HS(intArrayLBound) As Integer
+        Dim intCount As Integer = Keys.Length
+        Dim intUBound As Integer = intCount - 1
+        Dim HS(intUBound) As Integer
 
         Dim n As Integer
         Dim HS2() As Integer
         Dim i As Integer 'loop index
 
         'Setup original index values: 0, 1, 2, 3, ....
-        For i = 0 To intArrayLBound
+        For i = 0 To intUBound
             HS(i) = i
         Next
 
         'Begin main heap sort
-        For i = (intArrayUBound \ 2) - 1 To 0 Step -1 'calculate index of last parent node. In .NET round values instead of truncing (that's why the integer division works better than most people think!)
-            Heapify(Keys, HS, i, intArrayUBound, blnDescending) 'create heap (parents are larger than children for every branch)
+        For i = (intCount \ 2) - 1 To 0 Step -1 'calculate index of last parent node. In .NET round values instead of truncing (that's why the integer division works better than most people think!)
+            Heapify(Keys, HS, i, intCount, blnDescending) 'create heap (parents are larger than children for every branch)
         Next i
 
-        For n = intArrayUBound - 1 To 1 Step -1 'loop swaps top node with rightmost leaf, ignore HS(0) as this is automatically swapped by the n = 1 loop
+        For n = intCount - 1 To 1 Step -1 'loop swaps top node with rightmost leaf, ignore HS(0) as this is automatically swapped by the n = 1 loop
             SwapIntegers(HS(0), HS(n))     'swap nodes
             Heapify(Keys, HS, 0, n, blnDescending) 'reheapify
         Next
 
         'Descending section
         If blnDescending Then
-            ReDim HS2(intArrayLBound)
-            For i = 0 To intArrayLBound
-                HS2(i) = intArrayUBound - 1 - HS(i)
+            ReDim HS2(intUBound)
+            For i = 0 To intUBound
+                HS2(i) = intCount - 1 - HS(i)
             Next
         End If
 
