@@ -135,14 +135,10 @@ Public Class CGENEPOPGenotypes
         Dim Ind As Integer
 
         Dim i As Integer
-        Dim j As Integer
-        Dim k As Integer
-        Dim NPops As Integer
         Dim PopStartIndex() As Integer
 
         Dim Line As Integer
         Dim N As Integer
-        Dim RequiredArraySize As Integer
         Dim DefinedAlleles(,) As Boolean
 
         Dim CodeOfAlleleID() As Integer
@@ -150,8 +146,6 @@ Public Class CGENEPOPGenotypes
         Dim AlleleCode As Integer
         Dim SortedIDs() As Integer
         Dim Allele As Integer
-
-        Dim TempString As String
 
 
         Try
@@ -487,7 +481,6 @@ Public Class CGENEPOPGenotypes
                 End If
             Next Pop
 
-            Dim i As Integer
             Dim Locus As Integer
             Dim Allele As Integer
             Dim tempString As String
@@ -530,7 +523,6 @@ Public Class CGENEPOPGenotypes
     Public Function GenotypesToString() As String
 
         Dim Allele1 As Integer, Allele2 As Integer
-        Dim i As Integer, j As Integer, k As Integer
         Dim Line As Text.StringBuilder
 
         Line = New System.Text.StringBuilder

@@ -18,14 +18,10 @@ Public Class CGeneTree
     Public Function NJTreeNexusString(ByRef dij(,) As Double) As String
         Dim i, j As Integer
         Dim CurrentNumberOfSequences As Integer
-        Dim U As Double
         Dim TotalDistance() As Double
-        Dim NewTotalDistance() As Double
         Dim minimum As Double
         Dim mini As Integer, mink As Integer
         Dim dstar(,) As Double
-        Dim NEWTREES(,) As String
-        Dim di, dj As Double
         Dim dij2(,) As Double
         Dim k As Integer
         Dim i2, j2 As Integer
@@ -500,8 +496,7 @@ NextJ:
     ''' <param name="CountGene">This is a vector of current length (i.e., number of nodes) which determines which tips will be considered when the number of alleles is compared to k.</param>
     Public Sub MutateK_IAM(ByVal k As Integer, Optional ByRef CountGene() As Boolean = Nothing)
         Dim alleles As Integer
-        Dim r As Double, Node0 As Integer, Ancestor0 As Integer, dt As Double, Time0, Time1 As Double
-        Dim GI As Integer
+        Dim r As Double, Node0 As Integer, Ancestor0 As Integer, dt As Double, Time0 As Double
         Dim Mutated() As Boolean
         Dim NAlleles As Integer
         Dim NReps As Integer
@@ -613,22 +608,14 @@ AccountedFor:
     '''<summary>For each node in history, subjects Ancestral identitiy to a discrete step size mutational process.</summary>
     '''<remark>Warning: this module hasn't been modified to accomodate the newer 'CountGene' feature from MutateK_IAM because, as of now (Oct 3, 2005), it was not being used.</remark>
     Public Sub MutateK_SSM(ByVal k As Integer, Optional ByVal CountGene As Object = Nothing)
-        Dim alleles As Integer
         Dim Node0 As Integer
         Dim Ancestor0 As Integer
-        Dim Time0, Time1 As Double
-        Dim deltaTime As Double
-        Dim NSteps As Integer
-        Dim GeneticID As Integer
+        Dim Time0 As Double
         Dim NMutations() As Integer
         Dim r As Double
-        Dim Node1, T0, T1, T As Integer
-        Dim RT As Integer
         Dim Tj As Double
-        Dim NAlleles As Integer
         Dim NReps As Integer
         Dim K0 As Integer
-        Dim A As Integer
         Dim Lx As Integer
         Dim dt As Double
         Dim N As Integer
@@ -764,7 +751,6 @@ AccountedFor:
         Dim i As Integer
         Dim j As Integer
         Dim k As Integer
-        Dim l As Integer
         Dim j2 As Integer
         Dim ProbSum As Double
 
@@ -780,7 +766,6 @@ AccountedFor:
 
         'initialize the Time, Ancestors, GeneticID arrays
         Dim mmNNodes As Integer = TotalNNodes * 2 - 1
-        Dim MigrationTimes() As Double
         Dim migrationRate As Double
         NNodes = mmNNodes
         ReDim Times(mmNNodes - 1)
@@ -917,8 +902,6 @@ NextEvent:
 
         Dim NNodes As Integer = TotalNNodes * 2 - 1
 
-        'current generation
-        Dim t As Double
         'dimension array
         'this affects the coalescent process because it determines at what
         'time each gene coalesces
@@ -936,10 +919,9 @@ NextEvent:
 
         'current number of nodes, i.e. free balls, at this generation in population i
         Dim N(mmNPops - 1) As Integer
-        Dim LamSum As Double        'total probability for coalescent events
         Dim RND As Double   'random number
         Dim RT0 As Double
-        Dim i As Integer, j As Integer, k As Integer
+        Dim i As Integer, j As Integer
         'initialize number of nodes in the system
         For i = 0 To NSamples - 1
             N(i) = IsoHist.SampleSizes(i)
@@ -957,14 +939,11 @@ NextEvent:
         'Simulate from the most recent generation until the 2nd to last coalescent event
 
         NodeNumber = NCoalesce
-        Dim t0 As Double, sum As Double, t1 As Double
+        Dim t0 As Double
         Dim Lam As Double, waitingtime As Double
-        Dim CobbledTogether As Boolean
         Dim CurrentPeriod As Integer
-        Dim Nn As Integer
         Dim MostRecentAncestralPop As CIsolationHistory.AncestralPopulation
         Dim ThereAreMoreThanOneAlleleInPops As Boolean
-        Dim C As Double
         Dim LamSum1 As Double
 
         Do
@@ -1054,7 +1033,6 @@ NextOne:
     Public Sub CoalesceTwoNodes(ByRef pop As Integer, ByRef N() As Integer, ByRef NodesToCoalesce(,) As Integer, ByVal Gen As Double, ByVal NewNodeNumber As Integer)
         Dim node1, node2, nodeMed, NodeToCoalesce2 As Integer
         Dim NCombine As Integer
-        Dim i As Integer
 
         If N(pop) < 2 Then
             Err.Raise(9999, , "Program is trying to coalesce two nodes, but only one if available.")
@@ -1123,7 +1101,6 @@ NextOne:
         Dim ChildPop As Integer
         Dim Node As Integer
         Dim i As Integer
-        Dim j As Integer
         Dim NextNode As Integer
         For Each ChildPop In AncestralPop.DescendantPopulations
             For i = 0 To N(ChildPop) - 1

@@ -141,7 +141,7 @@ Public Class CGenotypesCoalescent
     End Property
 
     Sub SimulateMigrationData(ByRef MigHist As CMigrationHistory)
-        Dim p, i, l, gt, a As Integer
+        Dim p, i, l, a As Integer
 
         'update dimensions
         mNPops = MigHist.NSamples
@@ -171,7 +171,7 @@ Public Class CGenotypesCoalescent
         ReDim mGenotypes(mNPops - 1, mMaxNIndsPerPop - 1, mNLoci - 1, 1)
 
         Dim lGeneTree As CGeneTree
-        Dim gi, last_gi As Integer
+        Dim last_gi As Integer
         ' A new coalescent tree is built for each locus, so loci are simulated independently.
         For l = 0 To mNLoci - 1
             lGeneTree = New CGeneTree
@@ -228,7 +228,7 @@ Public Class CGenotypesCoalescent
     ''' history.
     ''' </summary>
     Sub SimulateIsolationData(ByRef IsoHist As CIsolationHistory)
-        Dim p, i, l, gt, a As Integer
+        Dim p, i, l, a As Integer
 
         'update dimensions
         mNPops = IsoHist.NSamples
@@ -253,7 +253,7 @@ Public Class CGenotypesCoalescent
         ReDim mGenotypes(mNPops - 1, mMaxNIndsPerPop - 1, mNLoci - 1, 1)
 
         Dim lGeneTree As CGeneTree
-        Dim gi, last_gi As Integer
+        Dim last_gi As Integer
         For l = 0 To mNLoci - 1
             lGeneTree = New CGeneTree
             lGeneTree.NewCoalescentTree_Isolation(IsoHist)

@@ -186,7 +186,7 @@ Public Class CGenotypesInSample_SimulateFromAlleleFreqs
         Dim ue As Integer 'allele ue drawn from distribution table
         Dim AlleleSeen() As Boolean 'raw alleles already seen at this locus
         Dim j As Integer
-        Dim i, c As Integer
+        Dim i As Integer
         Dim NewIndex() As Integer
         Dim AlleleFreq(mmNAlleles - 1) As Double
 

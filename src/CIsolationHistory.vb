@@ -33,7 +33,7 @@ Public Class CIsolationHistory
         Debug.Assert(mmMutationModel = "IAM" Or mmMutationModel = "SSM" Or mmMutationModel = "K_IAM")
         Debug.Assert(Arrays_Sum(mmTimes) > 0)
 
-        Dim i, j, k, Ancestor_j, PopIndex, TimePeriod, DescendantPopNum As Integer
+        Dim i, j, Ancestor_j, PopIndex, TimePeriod, DescendantPopNum As Integer
         ' NPopsInPeriod counts the populations in each time period; the TimePeriods field is later
         ' given the shifted times. The local SampleSizes shadows the field of the same name.
         Dim NPopsInPeriod(), SampleSizes() As Integer

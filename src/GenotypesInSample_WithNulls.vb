@@ -75,13 +75,10 @@ Public Class GenotypesInSample_WithNulls
     Dim BestBeta As Double
     Dim BestLogL As Double
     Dim RunLogL As Double
-    Dim status As Boolean
 
     Dim SpF(), BestSpF(), SpFn As Double 'sample population frequencies
 
     Dim Beta, BestNullFrequency As Double 'Beta - probability as defined by Dempster et al. 1977
-    Dim nmm As Integer 'randomly mating individuals with missing genotypes
-    Dim dn As Double 'temporary storage for likelihood difference between iterations
 
     For j = 0 To NLoci - 1
       If Not NullPresent(j) Then
@@ -205,7 +202,7 @@ Public Class GenotypesInSample_WithNulls
     'beta - probability that nmm is a null allele as defined by Dempster et al. 1977 
     Dim mij As Integer
     Dim a, diff As Double
-    Dim i, j, ic As Integer
+    Dim i, ic As Integer
     Dim Newp() As Double 'new population frequencies
     Dim Newpn As Double 'new null allele frequency
     Dim Newbeta As Double
@@ -313,9 +310,7 @@ Public Class GenotypesInSample_WithNulls
     Dim i, ic As Integer
     Dim l As Double
     Dim numberOfComponents As Integer
-    Dim mij As Integer
     Dim a, b As Double
-    Dim status As Boolean
 
 
     numberOfComponents = p.Length

@@ -8,7 +8,7 @@ Public Module Phylogeny
     ''' of dij is read, and it is mirrored into Trees.
     ''' </summary>
     Public Function NJTreeNexusString(ByRef dij As Double(,)) As String
-        Dim a, b As Double
+        Dim a As Double
         Dim i, j As Int32
         Dim n As Int32 = UBound(dij) + 1
         Dim m As Int32
@@ -24,7 +24,7 @@ Public Module Phylogeny
         '-------------initialize arrays of use with NJ phases
         Dim Ri() As Double
         Dim DIJ_Star(,) As Double
-        Dim IMin, JMin, MaxJ As Int32
+        Dim IMin, JMin As Int32
         '-------------number the tips as they'll still be numbered
         Dim Labels(n - 1) As String
         For i = 0 To n - 1
@@ -68,7 +68,7 @@ Public Module Phylogeny
             Dim ij As String
 
             '-----------------populate distances from new node to old nodes
-            Dim diu, dju, djmin As Double
+            Dim diu, dju As Double
             ' Branch lengths from the joined pair to the new node. With d = 4, Ri = 10, Rj = 6 and
             ' m = 4, diu = 2 + 4 / 4 = 3 and dju = 1.
             diu = Trees(IMin, JMin) / 2 + (Ri(IMin) - Ri(JMin)) / (2 * (m - 2))

@@ -116,7 +116,7 @@ Public Module RandomNumbers
         If n = 1 Then
             BSNs(0) = 1
         Else
-            Dim i, RSum As Double
+            Dim i As Double
             Dim RNs(0 To n - 2) As Double
             For j As Int32 = 0 To n - 2
                 RNs(j) = RandomDouble()
@@ -198,7 +198,7 @@ Public Module RandomNumbers
 
 
     Public Function DirichletUniform(ByVal k As Int32) As Double()
-        Dim zu, zd As Double
+        Dim zu As Double
         Dim es(k), fs(k - 1) As Double
         For i As Int32 = 0 To k - 1
             ' Normalised unit exponentials are uniform on the simplex. The last share is 1 minus
@@ -303,7 +303,7 @@ Public Module RandomNumbers
     ''' <remarks>This array is simply scaled so that all values sum to 
     ''' one.  This is the method followed from Numerical Recipes</remarks>
     Public Function RandomNumbersDirichlet(ByVal a() As Double) As Double()
-        Dim Num, Sum As Double
+        Dim Sum As Double
         Dim k As Int32 = a.Length
         '-------------create an array of length A that fills the
         ' dirichlet function with random values selected from the gamma
@@ -376,7 +376,7 @@ Public Module RandomNumbers
     ''' <returns>An integer distributed according to Poisson distribution with
     ''' mean = u.</returns>
     Public Function RandomNumberPoisson(ByVal u As Double) As Int32
-        Dim p, xp As Double
+        Dim p As Double
         Dim x As Int32
         Dim g As Double = Math.Exp(-u)
         p = 1

@@ -106,7 +106,7 @@ Public Module RelatednessCalculations
         'Note that delta is an array........
 
         Dim a, b, f, i, Prob0, Prob1, Prob2 As Double
-        Dim j, c As Integer
+        Dim j As Integer
 
         ' A missing allele gives a factor of 1, so this locus adds no information.
         If a1 = -1 Then Return 1
@@ -336,7 +336,7 @@ Public Module RelatednessCalculations
         'and reorders the alleles to the standard form of that case.
 
         'Track which genotypes are homozygous and which heterozygous
-        Dim AB, CD, AC, BD, AD, BC As Boolean
+        Dim AB, CD, AC, BD As Boolean
 
         'Shuffle around so that alleles are in numerical order, makes for easier computing
         If a1 > a2 Then
@@ -462,7 +462,6 @@ Public Module RelatednessCalculations
         'Straigthforward Mendellian segregation.
 
         Dim TProb As Double
-        Dim UnUsed As Integer
         Dim Dump1, Dump2, Dump3, Dump4 As Double
         ' GenotypeCase needs variables for its ByRef frequencies. These only absorb the swaps.
         Dump1 = -1

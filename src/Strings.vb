@@ -63,7 +63,6 @@ Public Module Strings
         Dim strCharacter As String
         Dim intCharPtr As Integer
         Dim intDelim As Integer
-        Dim strRemove As String
 
         Dim STR_CR As String
 
@@ -358,7 +357,6 @@ Public Module Strings
         'greater than length. If it is, then there are no more strings/delimiters
 
 
-        Dim length As Integer
         Dim substringlength As Integer
         Dim returnstring As String
 
@@ -809,7 +807,6 @@ Public Module Strings
 
         Dim STR_CR As String
 
-        Dim strTemp As String
         Dim strCharacter As String
         Dim intCharPtr As Integer
         Dim intJunk As Integer
