@@ -283,7 +283,7 @@ skip:
         ' This local shadows the NInds property. It is the offspring count.
         Dim NInds As Integer
         Dim c As Integer
-        Dim FamNo As Integer
+        Dim FamilySize As Integer
         Dim Allele1, Allele2 As Integer
         Dim MotherNo(), FatherNos() As Integer
         Dim LocusNo As Integer
@@ -341,14 +341,14 @@ skip:
         Dim Mean, Variance As Double
 
         For MaleNo = 0 To NMales - 1
-            FamNo = NFathers(MaleNo)
-            Mean = Mean + FamNo
-            Variance = Variance + FamNo ^ 2
+            FamilySize = NFathers(MaleNo)
+            Mean = Mean + FamilySize
+            Variance = Variance + FamilySize ^ 2
         Next MaleNo
         For FemaleNo = 0 To NFemales - 1
-            FamNo = NMothers(FemaleNo)
-            Mean = Mean + FamNo
-            Variance = Variance + FamNo ^ 2
+            FamilySize = NMothers(FemaleNo)
+            Mean = Mean + FamilySize
+            Variance = Variance + FamilySize ^ 2
         Next FemaleNo
         Mean = Mean / (NMales + NFemales)
         Variance = Variance / (NMales + NFemales)
