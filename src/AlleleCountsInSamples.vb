@@ -1301,7 +1301,7 @@ errorhandler:
                         dbl3DData(k, i, j) = 1 'start at 1 and just reduce...
                         For l = 0 To NGenes - 1
                             'sample NGenes without replacement from sample of nj genes with njx
-                            dbl3DData(k, i, j) = dbl3DData(k, i, j) * CDbl((nj - njx - l) / (nj - l))
+                            dbl3DData(k, i, j) = dbl3DData(k, i, j) * ((nj - njx - l) / (nj - l))
                         Next l
                     End If
                 Next k
