@@ -102,13 +102,11 @@ Public Class AlleleCountsInSamples
                 Dim i As Integer
                 Dim j As Integer
                 Dim k As Integer
-                Dim lngCount As Integer
                 ReDim mAlleleCountsGlobal(NLoci - 1, MaxNAlleles - 1)
                 For i = 0 To NPops - 1
                     For j = 0 To NLoci - 1
                         For k = 0 To NAlleles(j) - 1
-                            lngCount = AlleleCounts(i, j, k)
-                            mAlleleCountsGlobal(j, k) += lngCount
+                            mAlleleCountsGlobal(j, k) += AlleleCounts(i, j, k)
                         Next k
                     Next j
                 Next i

@@ -174,7 +174,6 @@ Public Class CGenotypesInSamples
 
     Public ReadOnly Property AlleleCountsGlobal() As Integer(,)
         Get
-            Dim A As Integer
             Dim i, j, k As Integer
             ' ReDim without Preserve zeroes the array, so the sums below start from zero each time
             ' the table is rebuilt.
@@ -183,8 +182,7 @@ Public Class CGenotypesInSamples
                 For i = 0 To Me.NPops - 1
                     For j = 0 To Me.NLoci - 1
                         For k = 0 To Me.NAlleles(j) - 1
-                            A = mAlleleCounts(i, j, k)
-                            mAlleleCountsGlobal(j, k) = mAlleleCountsGlobal(j, k) + A
+                            mAlleleCountsGlobal(j, k) = mAlleleCountsGlobal(j, k) + mAlleleCounts(i, j, k)
                         Next
                     Next
                 Next

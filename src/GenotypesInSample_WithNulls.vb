@@ -35,19 +35,19 @@ Public Class GenotypesInSample_WithNulls
     Dim allele As Integer
     Dim r As Double = RandomNumbers.RandomDouble()
     Dim sum As Double = 0
-    Dim FoundAllele As Double = 0
+    Dim Found As Boolean = False
 
     For allele = 0 To NAlleles(locus) - 1
       sum += Me.AlleleFrequenciesNullAdjusted(locus, allele)
       If sum >= r Then
-        FoundAllele = -1
+        Found = True
         Exit For
       End If
     Next allele
 
     ' If the loop ends without a hit, allele holds NAlleles(locus), which is not a valid index;
     ' hence the -1.
-    If FoundAllele = 0 Then
+    If Not Found Then
       allele = -1
     End If
 

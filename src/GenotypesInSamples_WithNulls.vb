@@ -187,25 +187,25 @@ Public Class GenotypesInSamples_WithNulls
         'beta*(1+m*Ne*theta) + beta^2*m*Ne*theta = theta*(1+m*Ne*theta)
         'beta = theta(1+m*Ne*theta)/(1 + m*Ne*theta + beta*m*Ne*theta)
         'beta = ((Ne*theta)*(1+m*Ne*theta))/(1 + m*Ne*theta)^2
-        Dim i As Integer = p.Length
+        Dim numberOfComponents As Integer = p.Length
         Dim a, b, c, HeterozygoteCount As Integer
         Dim s, Improvement As Double
-        ReDim p(i - 1)
+        ReDim p(numberOfComponents - 1)
         Dim n() As Double
-        ReDim n(i - 1)
+        ReDim n(numberOfComponents - 1)
         Dim Beta1 As Double
         Dim temp As Double
         Dim Stick() As Double
 
-        Stick = RandomNumbers.BrokenStickNumbers(i + 1)      'break stick into i+1 pieces. The last will be pn
-        For a = 0 To i - 1
+        Stick = RandomNumbers.BrokenStickNumbers(numberOfComponents + 1)      'break stick into numberOfComponents+1 pieces. The last will be pn
+        For a = 0 To numberOfComponents - 1
             p(a) = Stick(a)
         Next a
-        pn = Stick(i)
+        pn = Stick(numberOfComponents)
         beta = 0.1 * RandomNumbers.RandomDouble
         Do
             'compute conditional expectations of number of missing alleles
-            For a = 0 To i - 1
+            For a = 0 To numberOfComponents - 1
                 c = Counts(a, a)
                 temp = p(a)
                 ' An observed a/a is either a/a (p²) or a/null (2·p·pn), so its expected
@@ -214,7 +214,7 @@ Public Class GenotypesInSamples_WithNulls
                 If temp + 2 * pn > 0 Then
                     n(a) = 2 * c * (temp + pn) / (temp + 2 * pn)
                 End If
-                For b = 0 To i - 1
+                For b = 0 To numberOfComponents - 1
                     If a <> b Then
                         If a < b Then HeterozygoteCount = Counts(a, b)
                         If b < a Then HeterozygoteCount = Counts(b, a)
@@ -231,7 +231,7 @@ Public Class GenotypesInSamples_WithNulls
             Next a
             'maximize log-likelihood for nmm
             s = 0
-            For a = 0 To i - 1
+            For a = 0 To numberOfComponents - 1
                 c = Counts(a, a)
                 temp = p(a)
                 If temp + 2 * pn > 0 Then
@@ -261,7 +261,7 @@ Public Class GenotypesInSamples_WithNulls
             ' All new values are computed from the old p, pn and beta before any is replaced.
             ' n is cleared because the homozygote term only assigns when its guard holds, so a
             ' stale value would otherwise carry over.
-            For a = 0 To i - 1
+            For a = 0 To numberOfComponents - 1
                 Improvement = Improvement + Math.Abs(p(a) - n(a))
                 p(a) = n(a)
                 n(a) = 0
@@ -281,11 +281,11 @@ Public Class GenotypesInSamples_WithNulls
     ''' instead of taking log(0).
     ''' </summary>
     Public Function LogLikelihoodAlleleFrequencies(ByVal Counts(,) As Integer, ByVal nmm As Integer, ByVal p() As Double, ByVal pn As Double, ByVal beta As Double) As Object
-        Dim i As Integer = p.Length
+        Dim numberOfComponents As Integer = p.Length
         Dim a, b As Integer
         Dim LogLikelihood As Double
-        For a = 0 To i - 1
-            For b = a To i - 1
+        For a = 0 To numberOfComponents - 1
+            For b = a To numberOfComponents - 1
                 If Counts(a, b) > 0 Then
                     If a = b Then
                         Dim t As Double

@@ -116,7 +116,7 @@ Public Module RandomNumbers
         If n = 1 Then
             BSNs(0) = 1
         Else
-            Dim i As Double
+            Dim RSum As Double
             Dim RNs(0 To n - 2) As Double
             For j As Int32 = 0 To n - 2
                 RNs(j) = RandomDouble()
@@ -130,10 +130,10 @@ Public Module RandomNumbers
             Next j
             BSNs(n - 1) = 1.0 - RNs(n - 2)
             For j As Int32 = 0 To n - 1
-                i = i + BSNs(j)
+                RSum = RSum + BSNs(j)
             Next j
             ' Rounding guard: the parts must sum to 1 within 1e-5.
-            If Math.Abs(i - 1.0) > 0.00001 Then Err.Raise(9999)
+            If Math.Abs(RSum - 1.0) > 0.00001 Then Err.Raise(9999)
         End If
         Return BSNs
     End Function
