@@ -915,7 +915,6 @@ NextEvent:
         Dim NodeNumber As Integer = 0   'incremented by 1 as each node is created
         Dim NCoalesce As Integer = TotalNNodes - 1  'number of coalescence events
         'during a generation
-        Dim NRC As Integer = 0  'incremented by 1 as each node is recolored
 
         'current number of nodes, i.e. free balls, at this generation in population i
         Dim N(mmNPops - 1) As Integer
